@@ -4,8 +4,6 @@ Imports UCClient
 Partial Public Class Equipment
     Implements UCClient.Interfaces.IEquipment
 
-    Public Event EquipmentEvent As Interfaces.IEquipment.EquipmentEventEventHandler Implements Interfaces.IEquipment.EquipmentEvent
-
     Private WithEvents m_Session1 As ClientTcpSession
     Private WithEvents m_Session2 As ClientTcpSession
     Private WithEvents NopTimer As System.Threading.Timer

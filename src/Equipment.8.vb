@@ -290,7 +290,7 @@ Exit_:
         ' requested.
         If Val(xPacket.Value("numberOfRecords")) = 0 Then Return True
 
-        Ent.SubPacket("Extensions", True)
+        Dim xExtensions As dbPacket = Ent.SubPacket("Extensions", True)
 
         ' Domain part of m_SysUser: "user@host" gives "host". With no "@" the appended one makes
         ' the result "".
