@@ -57,15 +57,15 @@ Public Class Host
     End Function
 
     ''' <summary>The connection event of the device in that state; its Connection names the call.</summary>
-    Public Function CallState(sDevice As String, sState As String, Optional sEvent As String = "Update") As dbPacket
-        Return WaitFor(Function(p) p("Entity") = "CONNECTION" AndAlso p("Device") = sDevice AndAlso p("Event") = sEvent AndAlso (sEvent = "Remove" OrElse p("State") = sState))
+    Public Function CallState(sDevice As String, sState As String, Optional sEvent As String = "Update", Optional iAfter As Integer = 0) As dbPacket
+        Return WaitFor(Function(p) p("Entity") = "CONNECTION" AndAlso p("Device") = sDevice AndAlso p("Event") = sEvent AndAlso (sEvent = "Remove" OrElse p("State") = sState), iAfter)
     End Function
 
-    ''' <summary>The first event, so far or within 10 seconds, that the test accepts.</summary>
-    Public Function WaitFor(fTest As Func(Of dbPacket, Boolean)) As dbPacket
+    ''' <summary>The first event, after the first iAfter ones, so far or within 10 seconds, that the test accepts.</summary>
+    Public Function WaitFor(fTest As Func(Of dbPacket, Boolean), Optional iAfter As Integer = 0) As dbPacket
         Dim dUntil As Date = Date.Now.AddSeconds(10)
         Do
-            Dim pFound As dbPacket = Events.Find(Function(p) fTest(p))
+            Dim pFound As dbPacket = Events.Skip(iAfter).FirstOrDefault(Function(p) fTest(p))
             If pFound IsNot Nothing Then Return pFound
             If Date.Now > dUntil Then Throw New Xunit.Sdk.XunitException("No such event among: " & String.Join(vbLf, Events.ConvertAll(Function(p) p.OuterXml)))
             Thread.Sleep(50)

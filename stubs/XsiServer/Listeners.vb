@@ -79,7 +79,7 @@ Public Class XsiConnection
         End Try
         Select Case xDoc.DocumentElement.LocalName
             Case "request"
-                Send(m_Platform.HandleRequest(Me, xDoc.DocumentElement))
+                m_Platform.HandleRequest(Me, xDoc.DocumentElement)
             Case Else
                 SyncLock m_Platform.Requests
                     m_Platform.Requests.Add(xDoc.DocumentElement.LocalName & " " & Platform.Child(xDoc.DocumentElement, "requestId"))

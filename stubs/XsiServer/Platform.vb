@@ -15,6 +15,8 @@ Public Class Platform
     Private ReadOnly m_Subscriptions As New List(Of Subscription)
     Private ReadOnly m_Calls As New List(Of CallHalf)
     Private m_NextId As Integer
+    ' Events wait here until the answer to the request that caused them has been sent.
+    Private ReadOnly m_Pending As New List(Of KeyValuePair(Of XsiConnection, String))
 
     ''' <summary>Each request received, as "METHOD uri".</summary>
     Public ReadOnly Requests As New List(Of String)
@@ -99,8 +101,24 @@ Public Class Platform
 #End Region
 
 #Region "XSI requests"
-    ''' <summary>Answers one xsp:request document received on the connection.</summary>
-    Public Function HandleRequest(xConnection As XsiConnection, xRequest As XmlElement) As String
+    ''' <summary>Answers one xsp:request document received on the connection, then sends the events it caused.</summary>
+    Public Sub HandleRequest(xConnection As XsiConnection, xRequest As XmlElement)
+        Dim sResponse As String
+        SyncLock m_Lock
+            sResponse = Answer(xConnection, xRequest)
+            xConnection.Send(sResponse)
+            SendPending()
+        End SyncLock
+    End Sub
+
+    Private Sub SendPending()
+        For Each kEvent As KeyValuePair(Of XsiConnection, String) In m_Pending
+            kEvent.Key.Send(kEvent.Value)
+        Next
+        m_Pending.Clear()
+    End Sub
+
+    Private Function Answer(xConnection As XsiConnection, xRequest As XmlElement) As String
         Dim sRequestId As String = Child(xRequest, "requestId")
         Dim xCommand As XmlElement = FirstElement(DirectCast(xRequest.SelectSingleNode("*[local-name()='payload']"), XmlElement))
         If xCommand Is Nothing Then Return Response(sRequestId, 400, "Bad Request", xConnection.SessionId, ErrorInfo("No command"))
@@ -121,17 +139,15 @@ Public Class Platform
         End If
 
         Dim iCode As Integer = 200
-        Dim sPayload As String
-        SyncLock m_Lock
-            sPayload = Route(xConnection, sRequestId, sMethod, sUri, xBody, iCode)
-        End SyncLock
+        Dim sPayload As String = Route(xConnection, sRequestId, sMethod, sUri, xBody, iCode)
         Return Response(sRequestId, iCode, ReasonOf(iCode), xConnection.SessionId, sPayload)
     End Function
 
     ''' <summary>Answers an HTTP GET as the XSI-CTI request of the same uri.</summary>
     Public Function HandleHttp(sUri As String, ByRef iCode As Integer) As String
         SyncLock m_Lock
-            Return Route(Nothing, "", "GET", Uri.UnescapeDataString(sUri), Nothing, iCode)
+            HandleHttp = Route(Nothing, "", "GET", Uri.UnescapeDataString(sUri), Nothing, iCode)
+            SendPending()
         End SyncLock
     End Function
 
@@ -483,8 +499,8 @@ Public Class Platform
         For Each sSubscription As Subscription In m_Subscriptions
             If sSubscription.UserId <> sUserId OrElse Not String.Equals(sSubscription.EventPackage, sPackage, StringComparison.OrdinalIgnoreCase) Then Continue For
             For Each cChannel As Channel In m_Channels.FindAll(Function(c) c.SetId = sSubscription.SetId)
-                cChannel.Connection.Send(EventDocument(cChannel, "SubscriptionEvent", X("xsi:userId", sUserId) & X("xsi:externalApplicationId", sSubscription.AppId) & X("xsi:subscriptionId", sSubscription.Id) &
-                    X("xsi:channelId", cChannel.Id) & X("xsi:targetId", sUserId) & "<xsi:eventData xsi1:type=""xsi:" & sType & """>" & sData & "</xsi:eventData>"))
+                m_Pending.Add(New KeyValuePair(Of XsiConnection, String)(cChannel.Connection, EventDocument(cChannel, "SubscriptionEvent", X("xsi:userId", sUserId) & X("xsi:externalApplicationId", sSubscription.AppId) & X("xsi:subscriptionId", sSubscription.Id) &
+                    X("xsi:channelId", cChannel.Id) & X("xsi:targetId", sUserId) & "<xsi:eventData xsi1:type=""xsi:" & sType & """>" & sData & "</xsi:eventData>")))
             Next
         Next
     End Sub
