@@ -131,7 +131,7 @@ Public Class CallTests
             Dim pResumed As dbPacket = h.WaitFor(Function(p) p("Event") = "RecordingResumed")
             Assert.Equal("FAILED", pResumed("Result"))
             Assert.Contains("no-such-call", pResumed("Description"))
-            Assert.Single(h.Requests("/" & Mid(aCall(0), 5) & "/TransmitDTMF?PlayDTMF=12%23"))
+            Assert.Single(h.WaitForRequests("/" & Mid(aCall(0), 5) & "/TransmitDTMF?PlayDTMF=12%23", 1))
         End Using
     End Sub
 
@@ -152,11 +152,7 @@ Public Class CallTests
     Public Sub AnswerDialbackAnswersTheNewCallTwice()
         Using h As Host = Host.Ready("AnswerDialback=1", "200", "201")
             Dim sCall As String = Mid(Dial(h)(0), 5)
-            Dim dUntil As Date = Date.Now.AddSeconds(5)
-            While h.Requests("/calls/" & sCall & "/Talk").Count < 2 AndAlso Date.Now < dUntil
-                Thread.Sleep(100)
-            End While
-            Assert.Equal(2, h.Requests("/calls/" & sCall & "/Talk").Count)
+            Assert.Equal(2, h.WaitForRequests("/calls/" & sCall & "/Talk", 2).Count)
         End Using
     End Sub
 End Class

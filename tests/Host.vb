@@ -85,6 +85,15 @@ Public Class Host
         End SyncLock
     End Function
 
+    ''' <summary>Those requests once there are at least iCount of them, or after 5 seconds.</summary>
+    Public Function WaitForRequests(sText As String, iCount As Integer) As List(Of String)
+        Dim dUntil As Date = Date.Now.AddSeconds(5)
+        While Requests(sText).Count < iCount AndAlso Date.Now < dUntil
+            Thread.Sleep(50)
+        End While
+        Return Requests(sText)
+    End Function
+
     ''' <summary>Removes the PasswordFail value, as it is before any failed login.</summary>
     Public Shared Sub ClearPasswordFail()
         Using kKey As RegistryKey = Registry.CurrentUser.OpenSubKey("Software\UC", True)
