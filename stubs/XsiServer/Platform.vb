@@ -183,7 +183,7 @@ Public Class Platform
 
         If InStr(aPath(0), "events", CompareMethod.Text) > 0 Then Return Subscribe(xUser, xBody, iCode)
         If sRest = "profile" Then Return Profile(If(xUser, DirectCast(Root.SelectSingleNode("System"), XmlElement)), bSystem)
-        If sRest.StartsWith("directories/") Then Return Directory(sUserId, xUser, Mid(sRest, 13), sMethod, sQuery, aPath, xBody, iCode)
+        If sRest.StartsWith("directories/") Then Return Directory(sUserId, xUser, LCase(aPath(5)), sMethod, sQuery, aPath, xBody, iCode)
         If sRest = "services" Then Return Services(xUser)
         If sRest.StartsWith("services/") Then Return SetService(xUser, Mid(sRest, 10), xBody, iCode)
         If sRest.StartsWith("calls/") Then Return CallCommand(xUser, aPath, sMethod, sQuery, xBody, iCode)

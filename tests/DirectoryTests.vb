@@ -1,0 +1,72 @@
+Public Class DirectoryTests
+    Private Shared Function Names(pDirectory As dbPacket) As String
+        Return String.Join(",", pDirectory.SubPacket("Extensions").SubPackets.ConvertAll(Function(p) p.Name & "=" & CStr(p("Name"))))
+    End Function
+
+    <Fact>
+    Public Sub GetDirectoryPagesTheGroupDirectoryIntoADirectoryEvent()
+        Using h As New Host
+            h.Connect()
+            Assert.Equal("PENDING", h.Equipment.GetDirectory().Status)
+            Dim pDirectory As dbPacket = h.WaitFor(Function(p) p("Event") = "Directory")
+            Assert.Equal("d200=Alice Archer,d201=Bob Baker,d202=Carol Carter", Names(pDirectory))
+            Assert.Equal(",201,442071230201,447700900201,", pDirectory("Extensions\d201\TelSearch"))
+            Assert.Single(h.Requests("directories/GROUP?start=4"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub FirstPartyDirectoryLoadsCommonEntriesServicesCallCentresAndProfile()
+        Using h As New Host("FirstParty=1,User=alice@example.com,Password=alicepass")
+            h.Connect()
+            h.Equipment.GetDirectory()
+            Dim dUntil As Date = Date.Now.AddSeconds(10)
+            While h.Equipment.GetProperty("PROFILE")("details\userId") = "" AndAlso Date.Now < dUntil
+                Thread.Sleep(50)
+            End While
+            Assert.Equal("+44442071230200", h.Equipment.GetProperty("LOCATIONNUMBER"))
+            Assert.Equal("1", h.Equipment.GetProperty("SERVICES")("CallCenter-Standard"))
+            Dim pOutgoings As dbPacket = h.Equipment.GetProperty("OUTGOINGS")
+            Assert.Equal("Sales Queue |1|Sales Main|Sales Offers", pOutgoings("#1\name") & "|" & pOutgoings("#1\Primary") & "|" & pOutgoings("#2\name") & "|" & pOutgoings("#3\name"))
+            Assert.Equal("sales@example.com", pOutgoings("#2\CallCenter"))
+            Dim rFound As dbResult = h.Feature("Feature=SEARCH,Filter\Who=taxi")
+            Assert.Equal("Common", rFound.FirstEntity("Source"))
+            Assert.Equal("442079460000", rFound.FirstEntity("ShortName"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub GetDirectoryHttpReadsTheDirectoryPages()
+        Using h As New Host("DirectoryMode=Group")
+            h.Connect()
+            Assert.Equal("PENDING", h.Equipment.GetDirectory_Http().Status)
+            Dim pDirectory As dbPacket = h.WaitFor(Function(p) p("Event") = "Directory")
+            Assert.Equal("d200=Alice Archer,d201=Bob Baker,d202=Carol Carter", Names(pDirectory))
+            Assert.Equal("Group", pDirectory("Extensions\d200\Source"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub CallHistoryListsPlacedReceivedAndMissedCalls()
+        Using h As Host = Host.Ready("", "200", "201")
+            For Each bAnswer As Boolean In {True, False}
+                Dim iMark As Integer = h.Events.Count
+                h.Command("Command=MAKECALL,Device=200,Destination=201")
+                Dim sCaller As String = h.CallState("200", "DIALING", iAfter:=iMark)("Connection")
+                Dim sRinging As String = h.CallState("201", "RINGING", iAfter:=iMark)("Connection")
+                If bAnswer Then h.Command("Command=ANSWER,Device=201,Connection=" & sRinging)
+                h.Command("Command=HANGUP,Device=200,Connection=" & sCaller)
+                h.WaitFor(Function(p) p("Event") = "Remove" AndAlso p("Connection") = sRinging)
+            Next
+            Dim rReceived As dbResult = h.Feature("Feature=CALLHISTORY,Device=201")
+            Assert.Equal("SUCCESS", rReceived.Status)
+            Assert.Equal(2, rReceived.Entities.Count)
+            Assert.Equal("200|Alice Archer|d200|IN", rReceived.FirstEntity("CallHistory\CallerTel") & "|" & rReceived.FirstEntity("CallerContact\Name") & "|" & rReceived.FirstEntity("CallerContact\Id") & "|" & rReceived.FirstEntity("Direction"))
+            Assert.Equal({"0", "1"}, rReceived.Entities.Select(Function(p) CStr(p("CallHistory\Missed"))).OrderBy(Function(s) s).ToArray())
+            Dim rPlaced As dbResult = h.Feature("Feature=CALLHISTORY,Device=200,Enhanced=1")
+            Assert.Equal("OUT,OUT", String.Join(",", rPlaced.Entities.Select(Function(p) CStr(p("Direction")))))
+            Assert.Equal("Bob Baker", rPlaced.FirstEntity("CalledContact\Name"))
+            Assert.Single(h.Requests("/directories/enhancedcalllogs"))
+        End Using
+    End Sub
+End Class
