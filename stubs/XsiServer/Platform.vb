@@ -243,7 +243,7 @@ Public Class Platform
                     If xUser Is Nothing OrElse InStr("," & xCenter.GetAttribute("agents") & ",", "," & xUser.GetAttribute("userId") & ",", CompareMethod.Text) = 0 Then Continue For
                     lEntries.Add("<callCenter>" & X("serviceUserId", xCenter.GetAttribute("serviceUserId")) & X("phoneNumber", xCenter.GetAttribute("number")) & X("available", "true") & "</callCenter>")
                 Next
-                iStart = 1 : iRows = lEntries.Count
+                Return "<CallCenters xmlns=""" & XsiNs & """>" & String.Join("", lEntries) & "</CallCenters>"
             Case "calllogs", "enhancedcalllogs"
                 If xUser Is Nothing Then iCode = 404 : Return ErrorInfo("User not found")
                 Dim sbLogs As New StringBuilder("<CallLogs xmlns=""" & XsiNs & """>")
