@@ -6,6 +6,9 @@ Imports System.Windows.Forms
 Public Class ConfigureTests
     ' Once the dialog is shown, gives it to the action on its own thread.
     Private Shared Sub OnDialog(aAction As Action(Of Form))
+        ' Windows Forms starts up here first, so that the watching thread does not race its start-up.
+        Using New Form
+        End Using
         Dim tWorker As New Thread(Sub()
                                       For i As Integer = 1 To 200
                                           Thread.Sleep(50)
