@@ -14,7 +14,7 @@ Public Class Platform
     Private ReadOnly m_Channels As New List(Of Channel)
     Private ReadOnly m_Subscriptions As New List(Of Subscription)
     Private ReadOnly m_Calls As New List(Of CallHalf)
-    Private m_NextId As Integer
+    Private ReadOnly m_NextIds As New Dictionary(Of String, Integer)
     ' Events wait here until the answer to the request that caused them has been sent.
     Private ReadOnly m_Pending As New List(Of KeyValuePair(Of XsiConnection, String))
 
@@ -48,9 +48,10 @@ Public Class Platform
         End Get
     End Property
 
+    ' Each kind of id counts from 1: callhalf-1, channel-1, keepalive-1...
     Private Function NewId(sPrefix As String) As String
-        m_NextId += 1
-        Return sPrefix & m_NextId
+        m_NextIds(sPrefix) = If(m_NextIds.ContainsKey(sPrefix), m_NextIds(sPrefix), 0) + 1
+        Return sPrefix & m_NextIds(sPrefix)
     End Function
 
 #Region "Users"
@@ -183,7 +184,7 @@ Public Class Platform
 
         If InStr(aPath(0), "events", CompareMethod.Text) > 0 Then Return Subscribe(xUser, xBody, iCode)
         If sRest = "profile" Then Return Profile(If(xUser, DirectCast(Root.SelectSingleNode("System"), XmlElement)), bSystem)
-        If sRest.StartsWith("directories/") Then Return Directory(sUserId, xUser, LCase(aPath(5)), sMethod, sQuery, aPath, xBody, iCode)
+        If sRest.StartsWith("directories/") Then Return Directory(xUser, LCase(aPath(5)), sMethod, sQuery, aPath, xBody, iCode)
         If sRest = "services" Then Return Services(xUser)
         If sRest.StartsWith("services/") Then Return SetService(xUser, Mid(sRest, 10), xBody, iCode)
         If sRest.StartsWith("calls/") Then Return CallCommand(xUser, aPath, sMethod, sQuery, xBody, iCode)
@@ -201,7 +202,7 @@ Public Class Platform
 #End Region
 
 #Region "Directories and profile"
-    Public Function Profile(xUser As XmlElement, bSystem As Boolean) As String
+    Private Function Profile(xUser As XmlElement, bSystem As Boolean) As String
         Dim sDetails As String = X("userId", xUser.GetAttribute("userId")) & X("groupId", Root.GetAttribute("groupId")) &
             "<serviceProvider isEnterprise=""" & LCase(Root.GetAttribute("isEnterprise")) & """>" & Esc(Root.GetAttribute("serviceProvider")) & "</serviceProvider>"
         If Not bSystem Then sDetails &= X("firstName", xUser.GetAttribute("firstName")) & X("lastName", xUser.GetAttribute("lastName")) & X("number", xUser.GetAttribute("number")) & X("extension", xUser.GetAttribute("extension"))
@@ -210,7 +211,7 @@ Public Class Platform
     End Function
 
     ''' <summary>One page of a directory: start from 1, results rows at most.</summary>
-    Public Function Directory(sUserId As String, xUser As XmlElement, sKind As String, sMethod As String, sQuery As String, aPath As String(), xBody As XmlElement, ByRef iCode As Integer) As String
+    Private Function Directory(xUser As XmlElement, sKind As String, sMethod As String, sQuery As String, aPath As String(), xBody As XmlElement, ByRef iCode As Integer) As String
         Dim iStart As Integer = Math.Max(1, CInt(Val(QueryValue(sQuery, "start", "1"))))
         Dim iRows As Integer = CInt(Val(QueryValue(sQuery, "results", CStr(PageSize))))
         Dim lEntries As New List(Of String)
