@@ -35,6 +35,19 @@ Public Class CallTests
         Return aCall
     End Function
 
+    ' Alice holds the talking call for transfer and calls Carol (202), who answers when asked; gives the consultation's id.
+    Private Shared Function Consult(h As Host, aCall As String(), bAnswer As Boolean) As String
+        Dim iSetup As Integer = h.Events.Count
+        h.Command("Command=SETUPTRANSFER,Device=200,Connection=" & aCall(0) & ",Destination=202")
+        h.CallState("200", "HELDXFER")
+        Dim sConsult As String = h.CallState("200", "DIALING", iAfter:=iSetup)("Connection")
+        If bAnswer Then
+            h.Command("Command=ANSWER,Device=202,Connection=" & h.CallState("202", "RINGING")("Connection"))
+            h.CallState("202", "CONNECTED")
+        End If
+        Return sConsult
+    End Function
+
     <Fact>
     Public Sub DeflectAndBlindTransferRingTheNewParty()
         Using h As Host = Host.Ready("", "200", "201", "202")
@@ -65,12 +78,7 @@ Public Class CallTests
     Public Sub ConsultedTransferJoinsTheOtherParties()
         Using h As Host = Host.Ready("", "200", "201", "202")
             Dim aCall As String() = Talk(h)
-            Dim iSetup As Integer = h.Events.Count
-            h.Command("Command=SETUPTRANSFER,Device=200,Connection=" & aCall(0) & ",Destination=202")
-            h.CallState("200", "HELDXFER")
-            Dim sConsult As String = h.CallState("200", "DIALING", iAfter:=iSetup)("Connection")
-            h.Command("Command=ANSWER,Device=202,Connection=" & h.CallState("202", "RINGING")("Connection"))
-            h.CallState("202", "CONNECTED")
+            Dim sConsult As String = Consult(h, aCall, True)
             h.Command("Command=TRANSFERCOMPLETE,Device=200,Connection=" & aCall(0) & ",Consultation=" & sConsult)
             h.WaitFor(Function(p) p("Event") = "Remove" AndAlso p("Connection") = sConsult)
             h.WaitFor(Function(p) p("Event") = "Remove" AndAlso p("Connection") = aCall(0))
@@ -82,10 +90,7 @@ Public Class CallTests
     Public Sub TransferCancelDropsTheConsultationAndRetrievesTheCall()
         Using h As Host = Host.Ready("", "200", "201", "202")
             Dim aCall As String() = Talk(h)
-            Dim iSetup As Integer = h.Events.Count
-            h.Command("Command=SETUPTRANSFER,Device=200,Connection=" & aCall(0) & ",Destination=202")
-            h.CallState("200", "HELDXFER")
-            Dim sConsult As String = h.CallState("200", "DIALING", iAfter:=iSetup)("Connection")
+            Dim sConsult As String = Consult(h, aCall, False)
             Dim iBefore As Integer = h.Events.Count
             h.Command("Command=TRANSFERCANCEL,Device=200,Connection=" & aCall(0) & ",Consultation=" & sConsult)
             h.WaitFor(Function(p) p("Event") = "Remove" AndAlso p("Connection") = sConsult)
@@ -98,11 +103,7 @@ Public Class CallTests
     Public Sub ConferenceCompleteConferencesBothCalls()
         Using h As Host = Host.Ready("", "200", "201", "202")
             Dim aCall As String() = Talk(h)
-            Dim iSetup As Integer = h.Events.Count
-            h.Command("Command=SETUPTRANSFER,Device=200,Connection=" & aCall(0) & ",Destination=202")
-            Dim sConsult As String = h.CallState("200", "DIALING", iAfter:=iSetup)("Connection")
-            h.Command("Command=ANSWER,Device=202,Connection=" & h.CallState("202", "RINGING")("Connection"))
-            h.CallState("202", "CONNECTED")
+            Dim sConsult As String = Consult(h, aCall, True)
             h.Command("Command=CONFERENCECOMPLETE,Device=200,Connection=" & aCall(0) & ",Consultation=" & sConsult)
             h.WaitFor(Function(p) p("Connection") = aCall(0) AndAlso p("State") = "CONFERENCED")
             h.WaitFor(Function(p) p("Connection") = sConsult AndAlso p("State") = "CONFERENCED")

@@ -20,16 +20,14 @@ Public Class ConnectTests
     <Fact>
     Public Sub ConnectIsRefusedWhilePasswordFailIsSet()
         Microsoft.Win32.Registry.SetValue("HKEY_CURRENT_USER\Software\UC", "PasswordFail", "1")
-        Try
-            Using h As New Host
-                Dim rResult As dbResult = h.Equipment.Connect()
-                Assert.Equal("NOPERMISSION", rResult.Reason)
-                h.WaitFor(Function(p) p("Event") = "Error" AndAlso InStr(p("Values\Text"), "Password failure") > 0)
-                Assert.Empty(h.Requests(""))
-            End Using
-        Finally
-            Host.ClearPasswordFail()
-        End Try
+        Host.RestoringRegistry(Sub()
+                                   Using h As New Host
+                                       Dim rResult As dbResult = h.Equipment.Connect()
+                                       Assert.Equal("NOPERMISSION", rResult.Reason)
+                                       h.WaitFor(Function(p) p("Event") = "Error" AndAlso InStr(p("Values\Text"), "Password failure") > 0)
+                                       Assert.Empty(h.Requests(""))
+                                   End Using
+                               End Sub)
     End Sub
 
     <Fact>
@@ -43,15 +41,13 @@ Public Class ConnectTests
 
     <Fact>
     Public Sub BadFirstPartyCredentialsSetPasswordFail()
-        Try
-            Using h As New Host("FirstParty=1,User=alice@example.com,Password=wrong")
-                h.Equipment.Connect()
-                h.WaitFor(Function(p) p("Values\Text") = "Invalid login details or account disabled.")
-                Assert.Equal("1", Microsoft.Win32.Registry.GetValue("HKEY_CURRENT_USER\Software\UC", "PasswordFail", ""))
-            End Using
-        Finally
-            Host.ClearPasswordFail()
-        End Try
+        Host.RestoringRegistry(Sub()
+                                   Using h As New Host("FirstParty=1,User=alice@example.com,Password=wrong")
+                                       h.Equipment.Connect()
+                                       h.WaitFor(Function(p) p("Values\Text") = "Invalid login details or account disabled.")
+                                       Assert.Equal("1", Microsoft.Win32.Registry.GetValue("HKEY_CURRENT_USER\Software\UC", "PasswordFail", ""))
+                                   End Using
+                               End Sub)
     End Sub
 
     <Fact>

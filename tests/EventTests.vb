@@ -154,15 +154,13 @@ Public Class EventTests
 
     <Fact>
     Public Sub UnauthorizedFirstPartyAnswerSetsPasswordFailAndDisconnects()
-        Try
-            Using h As New Host("FirstParty=1,User=alice@example.com,Password=alicepass")
-                h.Connect()
-                h.Equipment.ProcessResponse("$DIAL-200", Answer("401"))
-                h.WaitFor(Function(p) p("Values\State") = "DISCONNECTED")
-                Assert.Equal("1", Microsoft.Win32.Registry.GetValue("HKEY_CURRENT_USER\Software\UC", "PasswordFail", ""))
-            End Using
-        Finally
-            Host.ClearPasswordFail()
-        End Try
+        Host.RestoringRegistry(Sub()
+                                   Using h As New Host("FirstParty=1,User=alice@example.com,Password=alicepass")
+                                       h.Connect()
+                                       h.Equipment.ProcessResponse("$DIAL-200", Answer("401"))
+                                       h.WaitFor(Function(p) p("Values\State") = "DISCONNECTED")
+                                       Assert.Equal("1", Microsoft.Win32.Registry.GetValue("HKEY_CURRENT_USER\Software\UC", "PasswordFail", ""))
+                                   End Using
+                               End Sub)
     End Sub
 End Class

@@ -94,11 +94,16 @@ Public Class Host
         Return Requests(sText)
     End Function
 
-    ''' <summary>Removes the PasswordFail value, as it is before any failed login.</summary>
-    Public Shared Sub ClearPasswordFail()
-        Using kKey As RegistryKey = Registry.CurrentUser.OpenSubKey("Software\UC", True)
-            If kKey IsNot Nothing Then kKey.DeleteValue("PasswordFail", False)
-        End Using
+    ''' <summary>Runs the test, then removes the registry values a failed login or licence writes.</summary>
+    Public Shared Sub RestoringRegistry(aTest As Action)
+        Try
+            aTest()
+        Finally
+            Using kKey As RegistryKey = Registry.CurrentUser.OpenSubKey("Software\UC", True)
+                If kKey IsNot Nothing Then kKey.DeleteValue("PasswordFail", False)
+            End Using
+            Registry.CurrentUser.DeleteSubKeyTree("Software\Classes\Evtavan", False)
+        End Try
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose

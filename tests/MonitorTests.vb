@@ -29,17 +29,15 @@ Public Class MonitorTests
 
     <Fact>
     Public Sub FirstPartyLocalDeviceIsRefusedWithoutALicence()
-        Try
-            Using h As New Host("FirstParty=1,User=alice@example.com,Password=alicepass")
-                h.Connect()
-                h.Equipment.GetDirectory()
-                Assert.Equal("INVALIDUSER", h.Equipment.Monitor("", "", "").Reason)
-                h.WaitFor(Function(p) p("Event") = "Error" AndAlso InStr(p("Values\Text"), "You are not licensed to use CLIENT,CRM integrations") > 0)
-                Assert.Empty(h.Requests("POST /com.broadsoft.xsi-events/v2.0/user/"))
-            End Using
-        Finally
-            Microsoft.Win32.Registry.CurrentUser.DeleteSubKeyTree("Software\Classes\Evtavan", False)
-        End Try
+        Host.RestoringRegistry(Sub()
+                                   Using h As New Host("FirstParty=1,User=alice@example.com,Password=alicepass")
+                                       h.Connect()
+                                       h.Equipment.GetDirectory()
+                                       Assert.Equal("INVALIDUSER", h.Equipment.Monitor("", "", "").Reason)
+                                       h.WaitFor(Function(p) p("Event") = "Error" AndAlso InStr(p("Values\Text"), "You are not licensed to use CLIENT,CRM integrations") > 0)
+                                       Assert.Empty(h.Requests("POST /com.broadsoft.xsi-events/v2.0/user/"))
+                                   End Using
+                               End Sub)
     End Sub
 
     <Fact>

@@ -24,19 +24,17 @@ Public Class PropertyTests
 
     <Fact>
     Public Sub ServicePackLicensingAsksTheOciPortAndRefusesTheDevice()
-        Try
-            Using h As New Host("FirstParty=1,User=alice@example.com,Password=alicepass")
-                h.Equipment.SetProperty("LICENSING", "SERVICEPACK")
-                h.Equipment.SetProperty("LICENSE", "DIAL")
-                h.Connect()
-                h.Equipment.GetDirectory()
-                Assert.Equal("INVALIDUSER", h.Equipment.Monitor("", "", "").Reason)
-                h.WaitFor(Function(p) InStr(p("Values\Text"), "Authentication failed") > 0)
-                h.WaitFor(Function(p) p("Event") = "Error" AndAlso p("Values\Text") = "The 'DIAL' license is required for this feature. (alice@example.com)")
-            End Using
-        Finally
-            Microsoft.Win32.Registry.CurrentUser.DeleteSubKeyTree("Software\Classes\Evtavan", False)
-        End Try
+        Host.RestoringRegistry(Sub()
+                                   Using h As New Host("FirstParty=1,User=alice@example.com,Password=alicepass")
+                                       h.Equipment.SetProperty("LICENSING", "SERVICEPACK")
+                                       h.Equipment.SetProperty("LICENSE", "DIAL")
+                                       h.Connect()
+                                       h.Equipment.GetDirectory()
+                                       Assert.Equal("INVALIDUSER", h.Equipment.Monitor("", "", "").Reason)
+                                       h.WaitFor(Function(p) InStr(p("Values\Text"), "Authentication failed") > 0)
+                                       h.WaitFor(Function(p) p("Event") = "Error" AndAlso p("Values\Text") = "The 'DIAL' license is required for this feature. (alice@example.com)")
+                                   End Using
+                               End Sub)
     End Sub
 
     <Fact>
