@@ -16,7 +16,7 @@ Public Class DirectoryTests
     End Sub
 
     <Fact>
-    Public Sub FirstPartyDirectoryLoadsCommonEntriesServicesCallCentresAndProfile()
+    Public Sub FirstPartyDirectoryLoadsCommonAndPersonalEntriesServicesCallCentresAndProfile()
         Using h As New Host("FirstParty=1,User=alice@example.com,Password=alicepass")
             h.Connect()
             h.Equipment.GetDirectory()
@@ -32,6 +32,8 @@ Public Class DirectoryTests
             Dim rFound As dbResult = h.Feature("Feature=SEARCH,Filter\Who=taxi")
             Assert.Equal("Common", rFound.FirstEntity("Source"))
             Assert.Equal("442079460000", rFound.FirstEntity("ShortName"))
+            Dim rPersonal As dbResult = h.Feature("Feature=SEARCH,Filter\Telephone=5550123")
+            Assert.Equal("Personal|Eve Evans|Acme", rPersonal.FirstEntity("Source") & "|" & rPersonal.FirstEntity("Contact") & "|" & rPersonal.FirstEntity("Company"))
         End Using
     End Sub
 
