@@ -48,6 +48,12 @@ Public Class Platform
         End Get
     End Property
 
+    Private ReadOnly Property SystemLogin As XmlElement
+        Get
+            Return DirectCast(Root.SelectSingleNode("System"), XmlElement)
+        End Get
+    End Property
+
     ' Each kind of id counts from 1: callhalf-1, channel-1, keepalive-1...
     Private Function NewId(sPrefix As String) As String
         m_NextIds(sPrefix) = If(m_NextIds.ContainsKey(sPrefix), m_NextIds(sPrefix), 0) + 1
@@ -94,8 +100,7 @@ Public Class Platform
 
     ''' <summary>True when "user:password" names the system login or a user.</summary>
     Public Function Authorized(sUser As String, sPassword As String) As Boolean
-        Dim xSystem As XmlElement = DirectCast(Root.SelectSingleNode("System"), XmlElement)
-        If xSystem IsNot Nothing AndAlso xSystem.GetAttribute("userId") = sUser AndAlso xSystem.GetAttribute("password") = sPassword Then Return True
+        If SystemLogin IsNot Nothing AndAlso SystemLogin.GetAttribute("userId") = sUser AndAlso SystemLogin.GetAttribute("password") = sPassword Then Return True
         Dim xUser As XmlElement = FindUser(sUser)
         Return xUser IsNot Nothing AndAlso xUser.GetAttribute("password") = sPassword
     End Function
@@ -177,13 +182,13 @@ Public Class Platform
 
         Dim sUserId As String = If(aPath.Length > 3, Uri.UnescapeDataString(aPath(3)), "")
         Dim xUser As XmlElement = FindUser(sUserId)
-        Dim bSystem As Boolean = xUser Is Nothing AndAlso sUserId = DirectCast(Root.SelectSingleNode("System"), XmlElement).GetAttribute("userId")
+        Dim bSystem As Boolean = xUser Is Nothing AndAlso SystemLogin IsNot Nothing AndAlso sUserId = SystemLogin.GetAttribute("userId")
         If xUser Is Nothing AndAlso Not (bSystem AndAlso (sRest = "profile" OrElse sRest.StartsWith("directories/"))) Then
             iCode = 404 : Return ErrorInfo("User not found: " & sUserId)
         End If
 
         If InStr(aPath(0), "events", CompareMethod.Text) > 0 Then Return Subscribe(xUser, xBody, iCode)
-        If sRest = "profile" Then Return Profile(If(xUser, DirectCast(Root.SelectSingleNode("System"), XmlElement)), bSystem)
+        If sRest = "profile" Then Return Profile(If(xUser, SystemLogin), bSystem)
         If sRest.StartsWith("directories/") Then Return Directory(xUser, LCase(aPath(5)), sMethod, sQuery, aPath, xBody, iCode)
         If sRest = "services" Then Return Services(xUser)
         If sRest.StartsWith("services/") Then Return SetService(xUser, Mid(sRest, 10), xBody, iCode)
