@@ -34,33 +34,40 @@ Public Class XsiConnection
     End Sub
 
     Public Sub Run()
-        Dim oDecoder As Decoder = Encoding.UTF8.GetDecoder()
-        Dim aBytes(8191) As Byte, aChars(8191) As Char
-        Dim sbBuffer As New StringBuilder
         Try
-            Do
-                Dim iRead As Integer = m_Client.GetStream().Read(aBytes, 0, aBytes.Length)
-                If iRead <= 0 Then Exit Do
-                sbBuffer.Append(aChars, 0, oDecoder.GetChars(aBytes, 0, iRead, aChars, 0))
-                Dim sDocument As String = TakeDocument(sbBuffer)
-                While sDocument IsNot Nothing
-                    Handle(sDocument)
-                    sDocument = TakeDocument(sbBuffer)
-                End While
-            Loop
+            ReadDocuments(m_Client.GetStream(), AddressOf Handle)
         Catch ex As Exception When TypeOf ex Is IOException OrElse TypeOf ex Is ObjectDisposedException OrElse TypeOf ex Is InvalidOperationException
         End Try
         m_Platform.TerminateChannels(Me)
         m_Client.Close()
     End Sub
 
+    ''' <summary>Hands on each whole document read from the stream, until the stream ends.</summary>
+    Public Shared Sub ReadDocuments(sStream As Stream, aHandle As Action(Of String))
+        Dim oDecoder As Decoder = Encoding.UTF8.GetDecoder()
+        Dim aBytes(8191) As Byte, aChars(8191) As Char
+        Dim sbBuffer As New StringBuilder
+        Do
+            Dim iRead As Integer = sStream.Read(aBytes, 0, aBytes.Length)
+            If iRead <= 0 Then Exit Do
+            sbBuffer.Append(aChars, 0, oDecoder.GetChars(aBytes, 0, iRead, aChars, 0))
+            Dim sDocument As String = TakeDocument(sbBuffer)
+            While sDocument IsNot Nothing
+                aHandle(sDocument)
+                sDocument = TakeDocument(sbBuffer)
+            End While
+        Loop
+    End Sub
+
     ''' <summary>Cuts the first whole document, from its declaration to its root's end tag, off the buffer.</summary>
-    Public Shared Function TakeDocument(sbBuffer As StringBuilder) As String
+    Private Shared Function TakeDocument(sbBuffer As StringBuilder) As String
         Dim sText As String = sbBuffer.ToString
         Dim iStart As Integer = sText.IndexOf("<?xml", StringComparison.Ordinal)
         If iStart < 0 Then Return Nothing
-        Dim iRoot As Integer = sText.IndexOf("<", sText.IndexOf("?>", iStart, StringComparison.Ordinal) + 2, StringComparison.Ordinal)
-        If iRoot < 0 OrElse sText.IndexOf("?>", iStart, StringComparison.Ordinal) < 0 Then Return Nothing
+        Dim iDeclarationEnd As Integer = sText.IndexOf("?>", iStart, StringComparison.Ordinal)
+        If iDeclarationEnd < 0 Then Return Nothing
+        Dim iRoot As Integer = sText.IndexOf("<", iDeclarationEnd + 2, StringComparison.Ordinal)
+        If iRoot < 0 Then Return Nothing
         Dim iNameEnd As Integer = sText.IndexOfAny({" "c, ">"c, "/"c}, iRoot)
         If iNameEnd < 0 Then Return Nothing
         Dim sEndTag As String = "</" & sText.Substring(iRoot + 1, iNameEnd - iRoot - 1) & ">"
@@ -158,16 +165,9 @@ Public Class XsiServer
 
     ''' <summary>OCI: every command gets an ErrorResponse, each reply ending in a line feed.</summary>
     Private Sub RefuseOci(tClient As TcpClient)
-        Dim sbBuffer As New StringBuilder
-        Dim aBytes(8191) As Byte
         Try
             Using sStream As NetworkStream = tClient.GetStream()
-                Do
-                    Dim iRead As Integer = sStream.Read(aBytes, 0, aBytes.Length)
-                    If iRead <= 0 Then Exit Do
-                    sbBuffer.Append(Encoding.UTF8.GetString(aBytes, 0, iRead))
-                    Dim sDocument As String = XsiConnection.TakeDocument(sbBuffer)
-                    While sDocument IsNot Nothing
+                XsiConnection.ReadDocuments(sStream, Sub(sDocument)
                         Dim sSessionId As String = "", sCommand As String = ""
                         Try
                             Dim xDoc As New XmlDocument
@@ -180,9 +180,7 @@ Public Class XsiServer
                             "<sessionId xmlns="""">" & System.Security.SecurityElement.Escape(sSessionId) & "</sessionId><command type=""Error"" echo="""" xsi:type=""c:ErrorResponse"" xmlns:c=""C"" xmlns="""">" &
                             "<summary>[Error 4962] Access denied: " & System.Security.SecurityElement.Escape(sCommand) & " is not served here</summary><summaryEnglish>Access denied</summaryEnglish></command></BroadsoftDocument>" & vbLf)
                         sStream.Write(aReply, 0, aReply.Length)
-                        sDocument = XsiConnection.TakeDocument(sbBuffer)
-                    End While
-                Loop
+                    End Sub)
             End Using
         Catch ex As IOException
         End Try
