@@ -64,6 +64,7 @@ SkipError:
         Dim manualEvent As New ManualResetEvent(False)
         ' Nothing sets this event, so the call just blocks this thread for 3000 ms.
         manualEvent.WaitOne(3000, False)
+        manualEvent.Close()
         If UCase(Connection("Values\State")) = "CONNECTED" Then Exit Sub
         ' A changed length means more digits arrived during the wait, so a later call reports the
         ' longer number instead.
@@ -210,6 +211,7 @@ SkipError:
         Dim ConfigForm As New frmConfig
         ConfigTemp = Config
         ConfigForm.ShowDialog()
+        ConfigForm.Dispose()
         ' The result is always SUCCESS and carries whatever the dialog left in ConfigTemp.
         Return New dbResult("SUCCESS", ConfigTemp)
     End Function

@@ -14,8 +14,7 @@ Partial Public Class Equipment
 #Region "Accepted Commands - Synchronous (return Success-Pending, Error, No)"
     Public Function FeatureCommand(Packet As dbPacket) As dbResult
 
-        ' Any runtime error is logged and execution resumes at the statement after the one that
-        ' failed. A later line can therefore run with values that the failed line never set.
+        ' Any runtime error is logged and the command fails with its description.
         On Error GoTo dbErr
 
         Dim Destination As String
@@ -281,13 +280,19 @@ CheckedAllEntries:
 
             Case "CREATECONTACT"
                 ' Returns an empty personal contact template without calling the platform.
-                Return New dbResult("Result", UCDatabase.StringToPacket("<Packet><Entities><Entity><Source>Personal</Source></Entity></Entities></Packet>"))
+                Return New dbResult("SUCCESS", UCDatabase.StringToPacket("<Packet><Entities><Entity><Source>Personal</Source></Entity></Entities></Packet>"))
 
             Case "SAVE"
                 Dim Id, Reference As String
                 Dim Result As dbPacket
                 Dim Request As dbPacket
                 Dim ContactTel As String
+
+                ' Both the contact name and the first phone number must be non-blank after
+                ' trimming, before anything is deleted.
+                If Len(Trim(Packet.Value("Values\Contact"))) = 0 Or Len(Trim(Packet.Value("Values\Telephone\Phone1"))) = 0 Then
+                    Return New dbResult("FAILURE", "MISSINGPARAMETER")
+                End If
 
                 Id = Packet.Value("Id")
                 ' New contacts get a local id, for example m_NextId 4 gives "p5".
@@ -309,11 +314,6 @@ CheckedAllEntries:
 
                 Request = New dbPacket("Personal")
                 Request.Attribute("xmlns") = "http://schema.broadsoft.com/xsi"
-                ' Both the contact name and the first phone number must be non-blank after
-                ' trimming.
-                If Len(Trim(Packet.Value("Values\Contact"))) = 0 Or Len(Trim(Packet.Value("Values\Telephone\Phone1"))) = 0 Then
-                    Return New dbResult("FAILURE", "MISSINGPARAMETER")
-                End If
                 ' "Smith; John" with company "Acme" becomes "Smith, John; Acme". The first "; "
                 ' then splits it back into Contact and Company. With no company, Company is empty.
                 ContactTel = Replace(Packet.Value("Values\Contact"), "; ", ", ") & IIf(Len(Packet.Value("Values\Company")) > 0, "; " & Packet.Value("Values\Company"), "")
@@ -324,6 +324,7 @@ CheckedAllEntries:
                     "/" & m_XsiActions & "/v2.0/user/" & m_SysUser & "/directories/personal", _
                     "<params xsi:type=""xsd:string"" xmlns="""" />" & _
                     "<payload xmlns="""">" & Request.OuterXml & "</payload>", 0)
+                If IsNothing(Result) Then Return New dbResult("FAILURE", "TIMEOUT")
 
                 ' The platform reports a successful create as either OK or Created.
                 If UCase(Result.Value("Reason")) = "OK" Or UCase(Result.Value("Reason")) = "CREATED" Then
@@ -345,6 +346,15 @@ CheckedAllEntries:
                     m_EntDevices.Packet.SubPacket(Id, True) = Result
                     Return New dbResult("SUCCESS", Result)
                 Else
+                    ' A refused change posts the contact it replaced back as it was.
+                    If Len(Reference) > 0 Then
+                        Request.Value("entry\name") = Reference
+                        Request.Value("entry\number") = m_EntDevices.Packet.Value(Id & "\ShortName")
+                        SendCommandSync("Personal", "", "POST", _
+                            "/" & m_XsiActions & "/v2.0/user/" & m_SysUser & "/directories/personal", _
+                            "<params xsi:type=""xsd:string"" xmlns="""" />" & _
+                            "<payload xmlns="""">" & Request.OuterXml & "</payload>", 0)
+                    End If
                     ' A combined contact and company text longer than 40 characters is reported as
                     ' DATAERROR instead of the platform's message.
                     If Len(ContactTel) > 40 Then
@@ -367,10 +377,14 @@ CheckedAllEntries:
                             "/" & m_XsiActions & "/v2.0/user/" & m_SysUser & "/directories/personal/" & Reference, _
                             "<params xsi:type=""xsd:string"" xmlns="""" />" & _
                             "<payload xmlns=""""></payload>", 0)
+                    If IsNothing(Result) Then Return New dbResult("FAILURE", "TIMEOUT")
 
-                    ' The cached entry is removed only when the platform answers OK.
+                    ' The cached entry is removed only when the platform answers OK; a refusal is
+                    ' reported with the platform's summary.
                     If UCase(Result.Value("Reason")) = "OK" Then
                         m_EntDevices.Remove(Id)
+                    Else
+                        Return New dbResult("FAILURE", "UNDERLYING", Result.Value("xsp:payload\ErrorInfo\Summary", Result.Value("xsp:payload\ErrorInfo\SummaryEnglish")))
                     End If
                 Else
                     'Entry not found
@@ -387,7 +401,7 @@ CheckedAllEntries:
 
 dbErr:
         Common.DealError(Err.Description & " @ FeatureCommand")
-        Resume Next
+        Return New dbResult("FAILURE", "UNDERLYING", Err.Description)
     End Function
 
 #End Region

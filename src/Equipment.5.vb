@@ -185,15 +185,14 @@ Err_Handler:
         DealError(Err.Description & " @ GetDirectory")
         Resume Next
     End Function
-    Private _directoryFetchActive As Boolean
+    Private _directoryFetchActive As Integer
 
     Public Sub GetDirectory_Worker(state As Object)
         On Error GoTo Err_Handler
 
         ' Can be called multiple times by server
         ' Ensure only thread is active at a time
-        If _directoryFetchActive Then Exit Sub
-        _directoryFetchActive = True
+        If Interlocked.Exchange(_directoryFetchActive, 1) = 1 Then Exit Sub
         Dim creds As New NetworkCredential(m_SysUser, m_SysPassword)
         Dim HttpWReq As HttpWebRequest
         Dim sreader As StreamReader
@@ -223,9 +222,9 @@ Err_Handler:
 
         ' totalRecords starts at 10000 only so the first page is fetched. Each page then replaces
         ' it with totalAvailableRecords. With 250 records and 100 per page, the pages start at 1,
-        ' 101 and 201, and the loop stops at 301. A missing count reads as 0 and ends the loop
-        ' after one page.
-        While startRow < totalRecords
+        ' 101 and 201, and the loop stops at 301; with 101 records, the second page starts at 101.
+        ' A missing count reads as 0 and ends the loop after one page.
+        While startRow <= totalRecords
             HttpWReq = WebRequest.Create(m_http & m_Ip & "/" & m_XsiActions & "/v2.0/user/" & m_DirUser & "/directories/" & m_DirectoryMode & "?results=" & maxResults & "&start=" & startRow)
             HttpWReq.Method = "GET"
             HttpWReq.Credentials = creds
@@ -233,6 +232,8 @@ Err_Handler:
             ' Only one 302 hop is handled, and the second request keeps the default redirect
             ' setting.
             HttpWReq.AllowAutoRedirect = False
+            ' A request that fails leaves no response, which ends the paging.
+            HttpWResp = Nothing
             HttpWResp = HttpWReq.GetResponse()
 
             If HttpWResp Is Nothing Then
@@ -243,7 +244,10 @@ Err_Handler:
                     HttpWReq = WebRequest.Create(HttpWResp.Headers("Location"))
                     HttpWReq.Method = "GET"
                     HttpWReq.Credentials = creds
+                    HttpWResp.Close()
+                    HttpWResp = Nothing
                     HttpWResp = HttpWReq.GetResponse()
+                    If HttpWResp Is Nothing Then Exit While
                 End If
 
                 stream = HttpWResp.GetResponseStream
@@ -326,6 +330,7 @@ Err_Handler:
             HttpWReq.Method = "GET"
             HttpWReq.Credentials = creds
             HttpWReq.AllowAutoRedirect = False
+            HttpWResp = Nothing
             HttpWResp = HttpWReq.GetResponse()
 
             If HttpWResp IsNot Nothing Then
@@ -334,6 +339,8 @@ Err_Handler:
                     HttpWReq = WebRequest.Create(HttpWResp.Headers("Location"))
                     HttpWReq.Method = "GET"
                     HttpWReq.Credentials = creds
+                    HttpWResp.Close()
+                    HttpWResp = Nothing
                     HttpWResp = HttpWReq.GetResponse()
                 End If
             End If
@@ -367,7 +374,7 @@ Err_Handler:
         ' post result
 
         PostEquipmentEvent("Directory", Directory)
-        _directoryFetchActive = False
+        _directoryFetchActive = 0
         Exit Sub
 Err_Handler:
         Dim errDescription As String = Err.Description

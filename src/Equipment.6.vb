@@ -38,6 +38,7 @@ Partial Public Class Equipment
         If m_FirstParty = True Then
             If Len(sDevice) = 0 Then
                 If m_mrLocal.WaitOne(90000) = False Then
+                    Monitor("#Next", "", "")
                     Return New UCClient.dbResult("FAILURE", "NODATA")
                 End If
                 sDevice = GetExtFromUser(m_SysUser, False)
@@ -47,6 +48,7 @@ Partial Public Class Equipment
                 If Len(sDevice) = 0 Then
 
                     PostEquipmentInformation("Could not monitor, no device: " & m_SysUser)
+                    Monitor("#Next", "", "")
                     Return New UCClient.dbResult("FAILURE", "NODATA")
 
                 End If
@@ -144,6 +146,7 @@ Partial Public Class Equipment
                             Dim Values As New UCClient.dbValues
                             Values.Value("State") = "FAILED"
                             My.Computer.Registry.SetValue("HKEY_CURRENT_USER\Software\Classes\Evtavan", "Mode", "XXX")
+                            Monitor("#Next", "", "")
                             Return New UCClient.dbResult("FAILURE", "INVALIDUSER")
 
                         End If
@@ -210,6 +213,7 @@ Partial Public Class Equipment
                             xValues.Value("State") = "NOLICENSE"
                             PostEquipmentInformation("No license: " & sDevice & " - " & xResponse.Value("Errors\Error"))
                             PostDeviceEvent("Update", sDevice, xValues)
+                            Monitor("#Next", "", "")
                             Return New UCClient.dbResult("FAILURE")
                         End If
 
@@ -341,7 +345,7 @@ EH:
             Case "AGENTSTATE"
 
                 Dim sState As String
-                Dim sReason As String = CStr(Packet.Value("AcdGroup"))
+                Dim sReason As String = CStr(Packet.Value("Reason"))
 
                 If Len(sReason) > 0 Then sReason = "<AgentUnavailableCode>" & sReason & "</AgentUnavailableCode>"
 

@@ -133,8 +133,10 @@ vbErrorHandler:
         ' the XML parser decode them, so "&#233;" becomes "é".
         If InStr(sName, "&#") = 0 Then Return sName
 
+        ' Text that does not parse is returned as it is.
         Dim xName As dbPacket = UCClient.UCDatabase.StringToPacket("<Name>" & sName & "</Name>")
-        Return xName.InnerText
+        If xName.Valid Then Return xName.InnerText
+        Return sName
 
         Exit Function
 vbErrorHandler:
@@ -347,11 +349,11 @@ vbErrorHandler:
                 xPacket = UCClient.UCDatabase.StringToPacket(sText)
                 If xPacket IsNot Nothing Then
                     If xPacket.Valid() Then
-                        ' Keep-alives are answered here, echoing their requestId, instead of being
-                        ' queued. Every other valid packet goes to m_Queue, and invalid ones are
-                        ' dropped.
+                        ' Keep-alives are answered here, on the session they came on, echoing their
+                        ' requestId, instead of being queued. Every other valid packet goes to
+                        ' m_Queue, and invalid ones are dropped.
                         If UCase(xPacket.Name) = "XSP:KEEPALIVE" Then
-                            Call m_Session1.Send("<?xml version=""1.0""?><xsp:keepaliveResponse xmlns:xsp=""http://schema.broadsoft.com/XspXMLInterface"" version=""17.0""><requestId>" & xPacket.Value("requestId") & "</requestId></xsp:keepaliveResponse>")
+                            Call GetActiveSession(iSession).Send("<?xml version=""1.0""?><xsp:keepaliveResponse xmlns:xsp=""http://schema.broadsoft.com/XspXMLInterface"" version=""17.0""><requestId>" & xPacket.Value("requestId") & "</requestId></xsp:keepaliveResponse>")
                         Else
                             Call m_Queue.EnqueuePacket(xPacket)
                         End If

@@ -171,7 +171,7 @@ Exit_:
             ElseIf Len(m_ChannelId2) = 0 Then
                 SendCommand("AddChannelRequest", "$CHANNEL-2", "", "POST", "/" & m_XsiEvents & "/v2.0/channel", "<params xsi:type=""xsd:string"" xmlns="""" /><payload xmlns=""""><Channel xmlns:xsi=""http://www.w3.org/2001/XMLSchema-instance"" xmlns:xsd=""http://www.w3.org/2001/XMLSchema"" xmlns=""http://schema.broadsoft.com/xsi""><channelSetId>" & m_ChannelSetId & "</channelSetId><priority>1</priority><weight>100</weight><expires>660</expires></Channel></payload>", 2)
             ElseIf iCount = 0 Then
-                SendCommand("UpdateChannel", "$CHANNEL-2", "", "POST", "/" & m_XsiEvents & "/v2.0/channel", "<params xsi:type=""xsd:string"" xmlns="""" /><payload xmlns=""""><Channel xmlns:xsi=""http://www.w3.org/2001/XMLSchema-instance"" xmlns:xsd=""http://www.w3.org/2001/XMLSchema"" xmlns=""http://schema.broadsoft.com/xsi""><channelSetId>" & m_ChannelSetId & "</channelSetId><priority>1</priority><weight>100</weight><expires>660</expires></Channel></payload>", 2)
+                SendCommand("UpdateChannelRequest", "$RECHANNEL-2", "", "PUT", "/" & m_XsiEvents & "/v2.0/channel/" & m_ChannelId2, "<params xsi:type=""xsd:string"" xmlns="""" /><payload xmlns=""""><Channel xmlns:xsi=""http://www.w3.org/2001/XMLSchema-instance"" xmlns:xsd=""http://www.w3.org/2001/XMLSchema"" xmlns=""http://schema.broadsoft.com/xsi""><channelSetId>" & m_ChannelSetId & "</channelSetId><priority>1</priority><weight>100</weight><expires>660</expires></Channel></payload>", 2)
 
             End If
         End If

@@ -317,11 +317,11 @@ Exists:
         Else
 
             ' ACTIVE puts every other CONNECTED call on the device into HELDXFER. If this call was
-            ' HELD or HELDXFER, its event reports it as CONNECTED.
+            ' HELD or HELDXFER, its event reports it as CONNECTED; otherwise it keeps its state.
             If UCase(sState) = "ACTIVE" Then
                 'Forcé dans le cas de Cisco
                 sState = "UPDATE"
-                Vars.Value("State") = sState
+                Vars.Value("State") = Connections(Dest).Value("State")
                 For Each c In Connections
                     If c Is Nothing Then Continue For
 

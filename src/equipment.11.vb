@@ -113,7 +113,7 @@ ErrSkip:
                 Dim eConn As Connection = GetConnection(sDevice, sDevice & ":" & xEvent.Value("call\callId"))
                 ' A retrieved call that is already conferenced keeps that state, and nothing is
                 ' posted.
-                If eConn.Value("State") = "CONFERENCED" Then Exit Sub
+                If eConn IsNot Nothing AndAlso eConn.Value("State") = "CONFERENCED" Then Exit Sub
 
             Case "CONFERENCERETRIEVEDEVENT"
                 sState = "CONNECTED"
@@ -196,7 +196,7 @@ ErrSkip:
             Dim user As String = ""
             If Len(xEvent.Value(ePrefix & "redirections\redirection\party\Name")) = 0 Then
                 user = xEvent.Value(ePrefix & "redirections\redirection\party\userId")
-                s = GetExtFromUser(sLocalName, False)
+                s = GetExtFromUser(user, False)
             End If
             If Len(s) = 0 Then
                 s = xEvent.Value(ePrefix & "redirections\redirection\party\address")

@@ -49,6 +49,39 @@ Public Class DirectoryTests
     End Sub
 
     <Fact>
+    Public Sub GetDirectoryHttpReadsTheLastRecordAndStopsAtAFailedPage()
+        ' A server of the test's own, one record a page of two: both pages, then the first page and an error.
+        Dim aAnswers As String() = {"201|Bob|Baker", "202|Carol|Carter", "201|Bob|Baker", ""}
+        Using lServer As New Net.HttpListener
+            lServer.Prefixes.Add("http://127.0.0.1:80/")
+            lServer.Start()
+            Dim tServe As New Thread(Sub()
+                                         Try
+                                             For Each sAnswer As String In aAnswers
+                                                 Dim cContext As Net.HttpListenerContext = lServer.GetContext()
+                                                 Dim aEntry As String() = (sAnswer & "||").Split("|"c)
+                                                 Dim aBody As Byte() = Text.Encoding.UTF8.GetBytes("<Group><totalAvailableRecords>2</totalAvailableRecords><numberOfRecords>1</numberOfRecords><groupDirectory><directoryDetails><firstName>" & aEntry(1) & "</firstName><lastName>" & aEntry(2) & "</lastName><extension>" & aEntry(0) & "</extension></directoryDetails></groupDirectory></Group>")
+                                                 cContext.Response.StatusCode = If(sAnswer = "", 500, 200)
+                                                 cContext.Response.OutputStream.Write(aBody, 0, aBody.Length)
+                                                 cContext.Response.Close()
+                                             Next
+                                         Catch ex As Exception
+                                         End Try
+                                     End Sub)
+            tServe.IsBackground = True
+            tServe.Start()
+            Using h As New Host("DirectoryMode=Group", bServer:=False)
+                h.Equipment.Connect()
+                h.Equipment.GetDirectory_Http()
+                Assert.Equal("d201=Bob Baker,d202=Carol Carter", Names(h.WaitFor(Function(p) p("Event") = "Directory")))
+                Dim iFirst As Integer = h.Events.Count
+                h.Equipment.GetDirectory_Http()
+                Assert.Equal("d201=Bob Baker", Names(h.WaitFor(Function(p) p("Event") = "Directory", iFirst)))
+            End Using
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub CallHistoryListsPlacedReceivedAndMissedCalls()
         Using h As Host = Host.Ready("", "200", "201")
             For Each bAnswer As Boolean In {True, False}
@@ -69,6 +102,8 @@ Public Class DirectoryTests
             Assert.Equal("OUT,OUT", String.Join(",", rPlaced.Entities.Select(Function(p) CStr(p("Direction")))))
             Assert.Equal("Bob Baker", rPlaced.FirstEntity("CalledContact\Name"))
             Assert.Single(h.Requests("/directories/enhancedcalllogs"))
+            ' Carol's log holds an entry with no time: the history fails rather than list it half-read.
+            Assert.Equal("FAILURE", h.Feature("Feature=CALLHISTORY,Device=202").Status)
         End Using
     End Sub
 End Class

@@ -53,6 +53,9 @@ Public Class EventTests
             h.Equipment.ProcessCallEvent("200", "CALLRECEIVEDEVENT", Data(CallData("r", "Terminator", "Alerting", "202", "<redirections><redirection><reason>deflection</reason><party><address>tel:201</address></party></redirection></redirections>")))
             Dim pRinging As dbPacket = h.WaitFor(Function(p) p("Connection") = "200:r")
             Assert.Equal("RINGING|202|201|Bob Baker", pRinging("State") & "|" & pRinging("CallerTel") & "|" & pRinging("CalledTel") & "|" & pRinging("CalledName"))
+            ' A redirecting party given by its user id alone is found by it.
+            h.Equipment.ProcessCallEvent("200", "CALLRECEIVEDEVENT", Data(CallData("s", "Terminator", "Alerting", "202", "<redirections><redirection><reason>deflection</reason><party><userId>bob@example.com</userId></party></redirection></redirections>")))
+            Assert.Equal("201", h.WaitFor(Function(p) p("Connection") = "200:s")("CalledTel"))
         End Using
     End Sub
 
@@ -99,6 +102,9 @@ Public Class EventTests
             oEquipment.PostConnectionEvent("200", "200:d", "ACTIVE")
             Assert.Equal("HELDXFER", oEquipment.GetConnection("200", "200:b")("State"))
             Assert.Equal("CONNECTED", h.WaitFor(Function(p) p("Connection") = "200:d" AndAlso p("Event") = "Update" AndAlso p("State") <> "HELD")("State"))
+            ' ACTIVE on a call that is not held keeps its state.
+            oEquipment.PostConnectionEvent("200", "200:d", "ACTIVE")
+            Assert.Equal("CONNECTED", oEquipment.GetConnection("200", "200:d")("State"))
             oEquipment.PostConnectionEvent("200", "200:d", "_HELD")
             Assert.Equal("HELD", h.WaitFor(Function(p) p("Event") = "Private")("Private\State"))
             ' A cleared slot is reused; a hidden call is removed and then ignored.

@@ -33,6 +33,8 @@ Public Class FeatureTests
             h.WaitFor(Function(p) p("Device") = "200" AndAlso p("AgentState") = "AVAILABLE")
             h.Equipment.AgentCommand(New dbPacket("Packet", "Command=AGENTSTATE,Device=200,Agent=WRAPUP"))
             h.WaitFor(Function(p) p("Device") = "200" AndAlso p("AgentState") = "WRAPUP")
+            h.Equipment.AgentCommand(New dbPacket("Packet", "Command=AGENTSTATE,Device=200,Agent=BREAK,AcdGroup=sales@example.com,Reason=2"))
+            h.WaitFor(Function(p) p("Device") = "200" AndAlso p("AgentState") = "BREAK")
             h.Equipment.AgentCommand(New dbPacket("Packet", "Command=AGENTLOGOUT,Device=200"))
             h.WaitFor(Function(p) p("Device") = "200" AndAlso p("AgentState") = "LOGGEDOUT")
             Assert.Equal("WRONGSTATE", h.Equipment.AgentCommand(New dbPacket("Packet", "Command=AGENTSTATE,Device=200,Agent=DANCING")).Reason)

@@ -36,6 +36,8 @@ Public Class MonitorTests
                                        Assert.Equal("INVALIDUSER", h.Equipment.Monitor("", "", "").Reason)
                                        h.WaitFor(Function(p) p("Event") = "Error" AndAlso InStr(p("Values\Text"), "You are not licensed to use CLIENT,CRM integrations") > 0)
                                        Assert.Empty(h.Requests("POST /com.broadsoft.xsi-events/v2.0/user/"))
+                                       ' The refusal does not hold up the monitors that follow.
+                                       Assert.Equal("SUCCESS", h.Equipment.Monitor("201", "", "").Status)
                                    End Using
                                End Sub)
     End Sub

@@ -49,7 +49,8 @@ Public Class SearchTests
     Public Sub PersonalContactsAreSavedReplacedAndDeletedOnThePlatform()
         Using h As New Host("FirstParty=1,User=alice@example.com,Password=alicepass")
             h.Connect()
-            Assert.Equal("Personal", h.Feature("Feature=CREATECONTACT").Value("Entities\Entity\Source"))
+            Dim rTemplate As dbResult = h.Feature("Feature=CREATECONTACT")
+            Assert.Equal("SUCCESS|Personal", rTemplate.Status & "|" & rTemplate.Value("Entities\Entity\Source"))
             Dim rSaved As dbResult = h.Feature("Feature=SAVE,Values\Contact=Dan Driver,Values\Company=Acme,Values\Telephone\Phone1=555 0100")
             Assert.Equal("SUCCESS", rSaved.Status)
             Dim sId As String = rSaved.Value("Id")
@@ -67,15 +68,35 @@ Public Class SearchTests
     End Sub
 
     <Fact>
+    Public Sub SaveAndDeleteWithNoAnswerReportATimeout()
+        Dim oEquipment As equBroadsoft2.Equipment = Equipment()
+        Assert.Equal("TIMEOUT", Search(oEquipment, "Feature=SAVE,Values\Contact=Dan Driver,Values\Telephone\Phone1=1"))
+        Assert.Equal("NODATA", Search(oEquipment, "Feature=SEARCH,Filter\Who=dan"))
+        Assert.Equal("TIMEOUT", Search(oEquipment, "Feature=DELETE,Id=d201"))
+        Assert.Equal("d201", Search(oEquipment, "Feature=SHOWCONTACT,Id=d201"))
+    End Sub
+
+    <Fact>
     Public Sub SaveReportsMissingValuesAndThePlatformsRefusal()
         Using h As New Host("FirstParty=1,User=alice@example.com,Password=alicepass")
             h.Connect()
             Assert.Equal("MISSINGPARAMETER", h.Feature("Feature=SAVE,Values\Contact=Dan Driver").Reason)
-            h.Feature("Feature=SAVE,Values\Contact=Dan Driver,Values\Telephone\Phone1=1")
+            Dim sId As String = h.Feature("Feature=SAVE,Values\Contact=Dan Driver,Values\Telephone\Phone1=1").Value("Id")
             Dim rTwice As dbResult = h.Feature("Feature=SAVE,Values\Contact=Dan Driver,Values\Telephone\Phone1=2")
             Assert.Equal("UNDERLYING|An entry named Dan Driver exists", rTwice.Reason & "|" & rTwice.Description)
             Dim rLong As dbResult = h.Feature("Feature=SAVE,Values\Contact=Dan Driver,Values\Company=A company with a rather long name,Values\Telephone\Phone1=3")
             Assert.Equal("DATAERROR", rLong.Reason)
+            ' A change that is refused or incomplete keeps the saved contact on the platform, where DELETE finds it.
+            Assert.Equal("UNDERLYING", h.Feature("Feature=SAVE,Id=" & sId & ",Values\Contact=Eve Evans; Acme,Values\Telephone\Phone1=4").Reason)
+            Assert.Equal("MISSINGPARAMETER", h.Feature("Feature=SAVE,Id=" & sId & ",Values\Contact=Dan Driver").Reason)
+            Assert.Equal("SUCCESS", h.Feature("Feature=DELETE,Id=" & sId).Status)
+            Assert.Equal("NODATA", Search(h.Equipment, "Feature=SHOWCONTACT,Id=" & sId))
+            ' A contact the platform no longer holds is not reported deleted.
+            Dim eDevices As New Entities
+            eDevices.Add(New dbPacket("p9", "Id=p9,Name=Nobody,ShortName=1"))
+            h.Equipment.SetProperty("DEVICES", eDevices)
+            Dim rGone As dbResult = h.Feature("Feature=DELETE,Id=p9")
+            Assert.Equal("UNDERLYING|No entry named Nobody", rGone.Reason & "|" & rGone.Description)
         End Using
     End Sub
 End Class

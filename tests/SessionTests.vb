@@ -10,6 +10,25 @@ Public Class SessionTests
     End Sub
 
     <Fact>
+    Public Sub ASecondChannelAnswersItsOwnKeepAlivesAndIsRenewed()
+        Using h As New Host("Channels=2")
+            h.Connect()
+            h.WaitFor(Function(p) p("Values\Text") = "Session started")
+            Dim iFirst As Integer = h.Events.Count
+            h.Equipment.NopTimer_Tick(Nothing)
+            h.WaitFor(Function(p) p("Values\Text") = "Session started", iFirst)
+            h.Server.Platform.SendKeepAlives()
+            Dim lAnswers As List(Of String) = h.WaitForRequests("keepaliveResponse keepalive-", 2)
+            Assert.Equal(2, lAnswers.Select(Function(s) s.Split(" "c)(2)).Distinct().Count())
+            For i As Integer = 2 To 10
+                h.Equipment.NopTimer_Tick(Nothing)
+            Next
+            Assert.Equal(2, h.WaitForRequests("PUT /com.broadsoft.xsi-events/v2.0/channel/", 2).Count)
+            Assert.Equal(2, h.Requests("POST /com.broadsoft.xsi-events/v2.0/channel").Count)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub EveryTenthTickRenewsTheChannelThenTheSubscriptionsOfMonitoredDevices()
         Using h As Host = Host.Ready("", "200", "201")
             h.Equipment.Unmonitor("201", "")

@@ -88,8 +88,9 @@ Public Class XsiConnection
             Case "request"
                 m_Platform.HandleRequest(Me, xDoc.DocumentElement)
             Case Else
+                ' Answers to keep-alives and events name the connection they came back on.
                 SyncLock m_Platform.Requests
-                    m_Platform.Requests.Add(xDoc.DocumentElement.LocalName & " " & Platform.Child(xDoc.DocumentElement, "requestId"))
+                    m_Platform.Requests.Add(xDoc.DocumentElement.LocalName & " " & Platform.Child(xDoc.DocumentElement, "requestId") & " " & SessionId)
                 End SyncLock
         End Select
     End Sub

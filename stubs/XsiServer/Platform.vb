@@ -335,6 +335,8 @@ Public Class Platform
                 If Len(Child(xBody, "makeOutgoingCallsAsCallCenter")) > 0 Then
                     xUser.SetAttribute("outgoingAs", If(Child(xBody, "makeOutgoingCallsAsCallCenter") = "true", Child(xBody, "serviceUserId"), ""))
                 End If
+                Dim sCode As String = Child(xBody, "AgentUnavailableCode")
+                If Len(sCode) > 0 AndAlso Root.SelectSingleNode("UnavailableCode[@code=" & XPathText(sCode) & "]") Is Nothing Then iCode = 400 : Return ErrorInfo("Unknown unavailable code: " & sCode)
                 If Len(Child(xBody, "agentACDState")) > 0 Then
                     xUser.SetAttribute("agentState", Child(xBody, "agentACDState"))
                     SendEvent(xUser, "Call Center Agent", "AgentStateEvent", X("agentStateInfo", X("state", Child(xBody, "agentACDState"))))
