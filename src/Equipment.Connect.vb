@@ -171,7 +171,7 @@ L1:
         PostEquipmentInformation("Method:" & IIf(m_UseTls, " XSI-TLS", " XSI-CTI"))
 
         ' Only the first session is opened here.
-        m_Session1 = New ClientTcpSession(m_Ip, m_Port, "Connect", IIf(m_UseTls, ClientSessionType.zSslStream, ClientSessionType.zNetworkStream), False)
+        m_Session1 = New ClientTcpSession(m_Ip, m_Port, "Connect", IIf(m_UseTls, ClientSessionType.TLS, ClientSessionType.Clear), False)
         ' The timer is created only when none exists. It first fires after 30 s and then every 30
         ' s.
         If NopTimer Is Nothing Then NopTimer = New System.Threading.Timer(AddressOf NopTimer_Tick, Nothing, 30000, 30000)

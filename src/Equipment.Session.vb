@@ -74,7 +74,7 @@ Exit_:
             m_SessionId2 = ""
             m_Subscriptions = ""
             m_mrLocal.Reset()
-            m_Session1 = New ClientTcpSession(m_Ip, m_Port, "Connect", IIf(m_UseTls, TcpSession.ClientSessionType.TLS, TcpSession.ClientSessionType.Tcp), False)
+            m_Session1 = New ClientTcpSession(m_Ip, m_Port, "Connect", IIf(m_UseTls, TcpSession.ClientSessionType.TLS, TcpSession.ClientSessionType.Clear), False)
 
         ElseIf Len(m_ChannelId1) = 0 Then
             ' Channel loss disconnects only when IsFalse accepts the PasswordFail registry value,
@@ -166,7 +166,7 @@ Exit_:
         If Val(m_Config.Value("Channels", "1")) <> 1 Then
             oSession = GetActiveSession(2)
             If oSession Is Nothing Then
-                m_Session2 = New ClientTcpSession(m_Ip, m_Port, "Connect", IIf(m_UseTls, TcpSession.ClientSessionType.TLS, TcpSession.ClientSessionType.Tcp), False)
+                m_Session2 = New ClientTcpSession(m_Ip, m_Port, "Connect", IIf(m_UseTls, TcpSession.ClientSessionType.TLS, TcpSession.ClientSessionType.Clear), False)
 
             ElseIf Len(m_ChannelId2) = 0 Then
                 SendCommand("AddChannelRequest", "$CHANNEL-2", "", "POST", "/" & m_XsiEvents & "/v2.0/channel", "<params xsi:type=""xsd:string"" xmlns="""" /><payload xmlns=""""><Channel xmlns:xsi=""http://www.w3.org/2001/XMLSchema-instance"" xmlns:xsd=""http://www.w3.org/2001/XMLSchema"" xmlns=""http://schema.broadsoft.com/xsi""><channelSetId>" & m_ChannelSetId & "</channelSetId><priority>1</priority><weight>100</weight><expires>660</expires></Channel></payload>", 2)

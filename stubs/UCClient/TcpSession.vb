@@ -10,10 +10,7 @@ Namespace UCClient
 
     Public Class TcpSession
         Public Enum ClientSessionType
-            zNetworkStream
-            Tcp
             Clear
-            zSslStream
             TLS
         End Enum
 
@@ -58,7 +55,7 @@ Namespace UCClient
             m_Host = sHost
             m_Port = iPort
             m_Name = sName
-            m_Tls = (eType = ClientSessionType.zSslStream OrElse eType = ClientSessionType.TLS)
+            m_Tls = (eType = ClientSessionType.TLS)
             Dim tWorker As New Thread(AddressOf Work)
             tWorker.IsBackground = True
             tWorker.Start()
