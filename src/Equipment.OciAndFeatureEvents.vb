@@ -462,15 +462,14 @@ Module modVersion
     ''' The Version of the Equipment.
     ''' </summary>
     Public Function GetVersion() As String
-        ' Major is not used here, so this "3.0" literal must change together with Major. With
-        ' Minor 13 the result is "3.0.13".
-        Return "3.0." & Minor
+        ' With Minor 13 the result is "3.0.13".
+        Return Major & "." & Minor
     End Function
     ''' <summary>
     ''' The full version of the Equipment.
     ''' </summary>
     Public Function GetVersionFull() As String
         ' Gives "3.0.13.18195" for the current constants.
-        Return "3.0." & Minor & "." & Revision
+        Return Major & "." & Minor & "." & Revision
     End Function
 End Module

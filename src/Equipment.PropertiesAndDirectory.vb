@@ -113,7 +113,7 @@ Err_Handler:
                     m_UserAgent = m_Branding.GetText("UserAgent", m_UserAgent)
                     ' "%v" is replaced case-insensitively, so "Client/%V" becomes
                     ' "Client/3.0.13.18195".
-                    m_UserAgent = Replace(m_UserAgent, "%v", "3.0." & 13 & "." & 18195, , , vbTextCompare)
+                    m_UserAgent = Replace(m_UserAgent, "%v", GetVersionFull(), , , vbTextCompare)
                     ' A Licensing value in the branding overrides one set through LICENSING.
                     ' Unknown values leave the current setting unchanged.
                     Select Case UCase(m_Branding.GetText("Licensing"))

@@ -66,7 +66,7 @@ Partial Public Class Equipment
     Private m_Country As String = ""
     Private m_AreaCode As String = ""
     Private m_Branding As IBranding
-    Private m_UserAgent As String = "Connect" & " 3.0." & 13 & "." & 18195
+    Private m_UserAgent As String = "Connect " & GetVersionFull()
     Private m_XsiActions As String = "com.broadsoft.xsi-actions"
     Private m_XsiEvents As String = "com.broadsoft.xsi-events"
     Private m_PartnerId As String = ""
