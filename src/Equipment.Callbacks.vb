@@ -7,11 +7,11 @@ Partial Public Class Equipment
     Public Sub DialAuto(state As Object) Implements UCClient.Interfaces.IEquipment.DialAuto
         ' Errors are reported, then execution resumes at the next statement, so a failed first
         ' answer still sends the second.
-        On Error GoTo L0
-        GoTo L1
-L0:     Call Common.DealError(Err.Description & " @ DialAuto")
+        On Error GoTo ErrorHandler
+        GoTo SkipError
+ErrorHandler: Call Common.DealError(Err.Description & " @ DialAuto")
         Resume Next
-L1:
+SkipError:
         ' state holds the device at index 0 and the call ID at index 1.
         Dim strDevice As String = state(0)
         Dim strCallID As String = state(1)
@@ -24,11 +24,11 @@ L1:
     End Sub
 
     Public Sub NextMonitor(state As Object)
-        On Error GoTo L0
-        GoTo L1
-L0:     Call Common.DealError(Err.Description & " @ NextMonitor")
+        On Error GoTo ErrorHandler
+        GoTo SkipError
+ErrorHandler: Call Common.DealError(Err.Description & " @ NextMonitor")
         Resume Next
-L1:
+SkipError:
         Me.Monitor("#Next", "", "")
     End Sub
 End Class

@@ -16,12 +16,12 @@ Partial Public Class Equipment : Implements IEquipment
         ' Any failing statement is reported through DealError and execution resumes at the next
         ' line, so one bad setting does not stop the connect. Only the password check below
         ' returns a failure.
-        On Error GoTo L0
-        GoTo L1
-L0:
+        On Error GoTo ErrorHandler
+        GoTo SkipError
+ErrorHandler:
         DealError(Err.Description & " @ Connect")
         Resume Next
-L1:
+SkipError:
 
         Dim cSchema As New UCClient.dbPacket
         If InStr(Command, "-xsilog", vbTextCompare) > 0 Then m_Debug = 2
@@ -180,12 +180,12 @@ L1:
     End Function
 
     Public Function Disconnect() As UCClient.dbResult
-        On Error GoTo L0
-        GoTo L1
-L0:
+        On Error GoTo ErrorHandler
+        GoTo SkipError
+ErrorHandler:
         DealError(Err.Description & " @ Disconnect")
         Resume Next
-L1:
+SkipError:
 
         PostEquipmentInformation("Disconnecting")
 

@@ -6,27 +6,27 @@ Partial Public Class Equipment
     Implements UCClient.Interfaces.IEquipment
 
     Private Sub m_Session1_AsyncEvent(sEventCategory As String, sEvent As String, xPacket As dbPacket) Handles m_Session1.AsyncEvent
-        On Error GoTo Err_
-        GoTo Exit_
+        On Error GoTo ErrorHandler
+        GoTo SkipError
 
-Err_:
+ErrorHandler:
         DealError(Err.Description & " @ m_Session_AsyncEvent1")
         Resume Next
 
-Exit_:
+SkipError:
         If sEvent = "DISCONNECTED" Then m_Session1.Close()
         m_Session_AsyncEvent(1, sEventCategory, sEvent, xPacket)
     End Sub
 
     Private Sub m_Session2_AsyncEvent(sEventCategory As String, sEvent As String, xPacket As dbPacket) Handles m_Session2.AsyncEvent
-        On Error GoTo Err_
-        GoTo Exit_
+        On Error GoTo ErrorHandler
+        GoTo SkipError
 
-Err_:
+ErrorHandler:
         DealError(Err.Description & " @ m_Session_AsyncEvent2")
         Resume Next
 
-Exit_:
+SkipError:
         If sEvent = "DISCONNECTED" Then m_Session2.Close()
         m_Session_AsyncEvent(2, sEventCategory, sEvent, xPacket)
     End Sub
@@ -40,20 +40,20 @@ Exit_:
         Dim sOptions As String
         Dim sXml As String
 
-        On Error GoTo Err_
-        GoTo Exit_
+        On Error GoTo ErrorHandler
+        GoTo SkipError
 
-Err_:
+ErrorHandler:
         DealError(Err.Description & " @ BroadSession.NopTimer")
         Resume Next
 
-Exit_:
+SkipError:
         ' iCount cycles 1..9 then 0, so the "iCount = 0" branches run on every tenth tick only.
         Static iCount As Integer = 0
         Static iBusy As Boolean = False
 
         ' Static flag stops a tick from starting while an earlier tick is still running. Every
-        ' path after this point must reach Exit2_ to clear it.
+        ' path after this point must reach ClearBusy to clear it.
         If iBusy Then Exit Sub
         iBusy = True
 
@@ -148,7 +148,7 @@ Exit_:
                 If Len(m_Subscriptions) = 0 And m_EntDevices.Count > 0 Then
                     PostEquipmentState("DISCONNECTED")
                     PostEquipmentError("Disconnected")
-                    GoTo Exit2_
+                    GoTo ClearBusy
                 Else
                     SendCommand("UpdateChannelRequest", "$RECHANNEL-1", "", "PUT", "/" & m_XsiEvents & "/v2.0/channel/" & m_ChannelId1, "<params xsi:type=""xsd:string"" xmlns="""" /><payload xmlns=""""><Channel xmlns:xsi=""http://www.w3.org/2001/XMLSchema-instance"" xmlns:xsd=""http://www.w3.org/2001/XMLSchema"" xmlns=""http://schema.broadsoft.com/xsi""><channelSetId>" & m_ChannelSetId & "</channelSetId><priority>1</priority><weight>100</weight><expires>660</expires></Channel></payload>", 1)
                     ' The full subscription list is queued for renewal only once the previous
@@ -177,20 +177,20 @@ Exit_:
         End If
 
 ' The only place the busy flag is cleared.
-Exit2_:
+ClearBusy:
         iBusy = False
 
     End Sub
 
     Public Sub FetchDirectory(sType As String, iStart As Integer, iRows As Integer)
 
-        On Error GoTo Err_
-        GoTo Exit_
+        On Error GoTo ErrorHandler
+        GoTo SkipError
 
-Err_:
+ErrorHandler:
         DealError(Err.Description & " @ FetchDirectory")
         Resume Next
-Exit_:
+SkipError:
         If sType = "SINGLE" Then
             SendCommand("profile", "$SINGLE", "", "GET", "/" & m_XsiActions & "/v2.0/user/" & m_SysUser & "/profile", "<params xsi:type=""xsd:string"" xmlns="""" /><payload xmlns=""""></payload>", 0)
         Else
@@ -207,13 +207,13 @@ Exit_:
         Dim sRequestId As String
         Dim sUser As String
 
-        On Error GoTo Err_
-        GoTo Exit_
+        On Error GoTo ErrorHandler
+        GoTo SkipError
 
-Err_:
+ErrorHandler:
         DealError(Err.Description & " @ ProcessEvent")
         Resume Next
-Exit_:
+SkipError:
         oSession = GetActiveSession(iSession)
 
         Select Case UCase$(sEvent)
@@ -277,13 +277,13 @@ Exit_:
         Dim sExt As String
         Dim sKey As String
 
-        On Error GoTo Err_
-        GoTo Exit_
+        On Error GoTo ErrorHandler
+        GoTo SkipError
 
-Err_:
+ErrorHandler:
         DealError(Err.Description & " @ ProcessDirectory")
         Resume Next
-Exit_:
+SkipError:
         Ent = New dbPacket("Directory")
 
         ' A page with zero records ends the paging: True is returned and no further page is

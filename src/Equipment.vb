@@ -107,7 +107,7 @@ Partial Public Class Equipment
     Dim xOciLicense As dbPacket = Nothing
 
     Public Sub PostEquipmentInformation(sText As String) Implements IEquipment.PostEquipmentInformation
-        On Error GoTo Err_Renamed
+        On Error GoTo ErrorHandler
         Dim Vars As New dbPacket
 
         Vars.Value("Values\Text") = sText
@@ -120,13 +120,13 @@ Partial Public Class Equipment
         Exit Sub
 
 ' Logs the error, then carries on with the statement after the one that failed.
-Err_Renamed:
+ErrorHandler:
         Common.DealError(Err.Description & " @ PostEquipmentInformation")
         Resume Next
     End Sub
 
     Public Sub PostEquipmentError(sText As String) Implements IEquipment.PostEquipmentError
-        On Error GoTo Err_Renamed
+        On Error GoTo ErrorHandler
         Dim Vars As New dbPacket
 
         Vars.Value("Values\Text") = sText
@@ -136,13 +136,13 @@ Err_Renamed:
         PostEquipmentEvent("Error", Vars)
         Exit Sub
 
-Err_Renamed:
+ErrorHandler:
         Common.DealError(Err.Description & " @ PostEquipmentError")
         Resume Next
     End Sub
 
     Public Sub PostEquipmentState(sState As String) Implements IEquipment.PostEquipmentState
-        On Error GoTo Err_Renamed
+        On Error GoTo ErrorHandler
         Dim Vars As New dbPacket
 
         Vars.Value("Values\State") = sState
@@ -151,14 +151,14 @@ Err_Renamed:
         PostEquipmentEvent("Update", Vars)
         Exit Sub
 
-Err_Renamed:
+ErrorHandler:
         Common.DealError(Err.Description & " @ PostEquipmentState")
         Resume Next
     End Sub
 
 
     Public Sub PostEquipmentEvent(sEvent As String, Optional Vars As dbPacket = Nothing) Implements IEquipment.PostEquipmentEvent
-        On Error GoTo Err_Renamed
+        On Error GoTo ErrorHandler
 
         If Vars Is Nothing Then Vars = New dbPacket Else Vars = Vars.Clone("")
 
@@ -172,13 +172,13 @@ Err_Renamed:
         Threading.ThreadPool.QueueUserWorkItem(AddressOf RaisePoolEvent, Vars)
         Exit Sub
 
-Err_Renamed:
+ErrorHandler:
         Common.DealError(Err.Description & " @ PostEquipmentEvent")
         Resume Next
     End Sub
 
     Public Sub PostDeviceEvent(sEvent As String, sDevice As String, Optional Vars As dbPacket = Nothing)
-        On Error GoTo Err_Renamed
+        On Error GoTo ErrorHandler
 
         ' Vars is written directly, so the caller's packet gets EventNo, Event, Entity and Device
         ' added.
@@ -195,13 +195,13 @@ Err_Renamed:
         Threading.ThreadPool.QueueUserWorkItem(AddressOf RaisePoolEvent, Vars)
         Exit Sub
 
-Err_Renamed:
+ErrorHandler:
         Common.DealError(Err.Description & " @ PostDeviceEvent")
         Resume Next
     End Sub
 
     Public Sub PostConnectionEvent(sDevice As String, ConnId As String, sState As String, Optional Vars As dbPacket = Nothing)
-        On Error GoTo Err_Renamed
+        On Error GoTo ErrorHandler
         If Len(sDevice) = 0 Or Len(ConnId) = 0 Then Exit Sub
         Dim s As String
 
@@ -386,13 +386,13 @@ Exists:
         End If
         Exit Sub
 
-Err_Renamed:
+ErrorHandler:
         Common.DealError(Err.Description & " @ PostConnectionEvent")
         Resume Next
     End Sub
 
     Public Function GetConnection(sDevice As String, ConnId As String) As Connection
-        On Error GoTo Err_Renamed
+        On Error GoTo ErrorHandler
         Dim Dest As Integer
 
         ' Empty device or id returns Nothing.
@@ -413,13 +413,13 @@ Err_Renamed:
         Next
         Exit Function
 
-Err_Renamed:
+ErrorHandler:
         Common.DealError(Err.Description & " @ GetConnection")
         Resume Next
     End Function
 
     Public Function GetConnection(sDevice As String, hDevice As UInteger) As Connection
-        On Error GoTo Err_Renamed
+        On Error GoTo ErrorHandler
         Dim Dest As Integer
 
         If Len(sDevice) = 0 OrElse hDevice = 0 Then Exit Function
@@ -433,7 +433,7 @@ Err_Renamed:
         Next
         Exit Function
 
-Err_Renamed:
+ErrorHandler:
         Common.DealError(Err.Description & " @ GetConnection")
         Resume Next
     End Function
