@@ -167,9 +167,9 @@ ErrSkip:
         End Select
 
         Dim sDialTel As String = ""
-        Dim eConnectionx As Connection = GetConnection(sDevice, sDevice & ":" & sCallId)
+        Dim eConnection As Connection = GetConnection(sDevice, sDevice & ":" & sCallId)
         ' With no connection yet for this call, the device is the default local number.
-        If eConnectionx Is Nothing Then sDialTel = sDevice
+        If eConnection Is Nothing Then sDialTel = sDevice
 
         Dim sLocalNumber As String = xEvent.Value(ePrefix & "localNumber", sDialTel)
         Dim sLocalName As String = xEvent.Value(ePrefix & "localName", sDevice)

@@ -145,18 +145,18 @@ Partial Public Class Equipment
                 ' fields. Received and missed calls are incoming and fill the Caller fields. Only
                 ' the third list is flagged as missed.
                 For a = 1 To 3
-                    Dim x2 As String = Choose(a, "placed", "received", "missed")
-                    Dim d2 As String = Choose(a, "OUT", "IN", "IN")
-                    Dim c As String = Choose(a, "Called", "Caller", "Caller")
+                    Dim listName As String = Choose(a, "placed", "received", "missed")
+                    Dim direction As String = Choose(a, "OUT", "IN", "IN")
+                    Dim party As String = Choose(a, "Called", "Caller", "Caller")
                     Dim offset As Integer
 
-                    For Each Entry As dbPacket In x.SubPacket("xsp:payload\CallLogs\" & x2).SubPackets
+                    For Each Entry As dbPacket In x.SubPacket("xsp:payload\CallLogs\" & listName).SubPackets
                         r = New dbPacket("ConnectionHistory")
                         offset = -Val(Mid(Entry.Value("Time"), 24))
                         r.Value("Start") = CDate(Entry.Value("Time")).AddHours(offset)
                         r.Value("Start") = CDate(Entry.Value("Time")).ToUniversalTime
                         r.Value("DurationTotal") = 0
-                        r.Value("Direction") = d2
+                        r.Value("Direction") = direction
 
                         num = Entry.Value("phoneNumber")
                         ' A leading "+" is replaced by the caller's international access digits,
@@ -175,14 +175,14 @@ Partial Public Class Equipment
                         ' the next lines.
                         Dim Person As dbResult = FeatureCommand(pPacket)
 
-                        r.Value("CallHistory\" & c & "Tel") = num
+                        r.Value("CallHistory\" & party & "Tel") = num
                         ' A stored name such as "; Acme" becomes ", Acme" and then "Acme".
-                        Dim x3 As String = Replace(Person.Value("Entities\#1\Name", Entry.Value("name")), ";", ",")
-                        If Left(x3, 2) = ", " Then x3 = Mid(x3, 3)
+                        Dim name As String = Replace(Person.Value("Entities\#1\Name", Entry.Value("name")), ";", ",")
+                        If Left(name, 2) = ", " Then name = Mid(name, 3)
                         ' Placeholder names sent by the platform are shown as empty.
-                        r.Value(c & "Contact\Name") = IIf(x3 = "Name Unavailabl", "", IIf(x3 = "Unavailable", "", x3))
-                        r.Value(c & "Contact\Id") = Person.Value("Entities\#1\Id")
-                        r.Value(c & "Contact\ForeignId") = Person.Value("Entities\#1\Id")
+                        r.Value(party & "Contact\Name") = IIf(name = "Name Unavailabl", "", IIf(name = "Unavailable", "", name))
+                        r.Value(party & "Contact\Id") = Person.Value("Entities\#1\Id")
+                        r.Value(party & "Contact\ForeignId") = Person.Value("Entities\#1\Id")
                         r.Value("CallHistory\Missed") = IIf(a = 3, "1", "0")
 
                         e.Append(r)
@@ -201,7 +201,7 @@ Partial Public Class Equipment
                 Dim CallingCountryCode As String = Packet.Value("Filter\CountryCallingCode")
                 Dim OnlyNum As Boolean = Len(Who) = 0
                 Dim Alt As String
-                Dim Dep As String
+                Dim Word As String
 
                 ' At least one of name, number or Id is needed to search.
                 If Len(Who & Tel & Id) = 0 Then Return New dbResult("FAILURE", "COMMANDNOTSUPPORTED")
@@ -253,11 +253,11 @@ Partial Public Class Equipment
                                     Continue For
                                 End If
                             Else
-                                For Each Dep In Who.Split(",")
+                                For Each Word In Who.Split(",")
                                     ' Every comma-separated word of Who must start a word in
                                     ' Search, ignoring case. The first word that is missing skips
                                     ' the entry.
-                                    If InStr(1, PacketEx.Value("Search"), "," & Dep, CompareMethod.Text) = 0 Then
+                                    If InStr(1, PacketEx.Value("Search"), "," & Word, CompareMethod.Text) = 0 Then
                                         GoTo CheckedAllEntries
                                     End If
                                 Next
@@ -286,7 +286,7 @@ CheckedAllEntries:
                 Dim Id, Reference As String
                 Dim Result As dbPacket
                 Dim Request As dbPacket
-                Dim ContactTel As String
+                Dim ContactCompany As String
 
                 ' Both the contact name and the first phone number must be non-blank after
                 ' trimming, before anything is deleted.
@@ -316,7 +316,7 @@ CheckedAllEntries:
                 Request.Attribute("xmlns") = "http://schema.broadsoft.com/xsi"
                 ' "Smith; John" with company "Acme" becomes "Smith, John; Acme". The first "; "
                 ' then splits it back into Contact and Company. With no company, Company is empty.
-                ContactTel = Replace(Packet.Value("Values\Contact"), "; ", ", ") & IIf(Len(Packet.Value("Values\Company")) > 0, "; " & Packet.Value("Values\Company"), "")
+                ContactCompany = Replace(Packet.Value("Values\Contact"), "; ", ", ") & IIf(Len(Packet.Value("Values\Company")) > 0, "; " & Packet.Value("Values\Company"), "")
                 Request.Value("entry\name", True) = Packet.Value("Values\Contact")
                 Request.Value("entry\number", True) = Packet.Value("Values\Telephone\Phone1")
 
@@ -332,8 +332,8 @@ CheckedAllEntries:
                     Result.Value("Id") = Id
                     Result.Value("ShortName") = Request.Value("entry\number")
                     Result.Value("Name") = FixUniName(Request.Value("entry\name"))
-                    Result.Value("Contact", True) = Left(ContactTel, InStr(ContactTel & "; ", "; ") - 1)
-                    Result.Value("Company", True) = Mid(ContactTel, InStr(ContactTel & "; ", "; ") + 2)
+                    Result.Value("Contact", True) = Left(ContactCompany, InStr(ContactCompany & "; ", "; ") - 1)
+                    Result.Value("Company", True) = Mid(ContactCompany, InStr(ContactCompany & "; ", "; ") + 2)
                     Result.Value("Telephone\Phone1") = Result.Value("ShortName")
                     ' Builds ",word,word,number" so that the Search branch can match the start of
                     ' each word.
@@ -357,7 +357,7 @@ CheckedAllEntries:
                     End If
                     ' A combined contact and company text longer than 40 characters is reported as
                     ' DATAERROR instead of the platform's message.
-                    If Len(ContactTel) > 40 Then
+                    If Len(ContactCompany) > 40 Then
                         Return New dbResult("FAILURE", "DATAERROR", "")
                     Else
                         ' The platform summary is used, falling back to its English summary.

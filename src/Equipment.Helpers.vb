@@ -58,9 +58,9 @@ SkipError:
         ' The digits are captured before the wait so that any later change to them can be detected
         ' afterwards.
         Dim Connection As Connection = DirectCast(state, Connection)
-        Dim MyConnection As String
-        MyConnection = Connection("DialedDigits")
-        If Len(MyConnection) = 0 Then Exit Sub
+        Dim dialedDigits As String
+        dialedDigits = Connection("DialedDigits")
+        If Len(dialedDigits) = 0 Then Exit Sub
         Dim manualEvent As New ManualResetEvent(False)
         ' Nothing sets this event, so the call just blocks this thread for 3000 ms.
         manualEvent.WaitOne(3000, False)
@@ -68,9 +68,9 @@ SkipError:
         If UCase(Connection("Values\State")) = "CONNECTED" Then Exit Sub
         ' A changed length means more digits arrived during the wait, so a later call reports the
         ' longer number instead.
-        If Len(MyConnection) <> Len(Connection("DialedDigits")) Then Exit Sub
+        If Len(dialedDigits) <> Len(Connection("DialedDigits")) Then Exit Sub
 
-        PostConnectionEvent(Connection("Device"), Connection.Id, Connection("State"), New dbValues("CalledTel=" & MyConnection))
+        PostConnectionEvent(Connection("Device"), Connection.Id, Connection("State"), New dbValues("CalledTel=" & dialedDigits))
     End Sub
 
     Protected Function DigitsOnly(Txt As String, Optional AllowSpace As Boolean = False) As String

@@ -9,39 +9,39 @@ Partial Public Class Equipment
     Public Sub ProcessFeatureEvent(sDevice As String, sEvent As String, xEvent As dbPacket) Implements Interfaces.IEquipment.ProcessFeatureEvent
         On Error GoTo errorHandler
 
-        Dim xO As New dbPacket
+        Dim xValues As New dbPacket
 
         ' Event names match in any case. Unknown events return without posting an update.
         Select Case UCase(sEvent)
             Case "DONOTDISTURBEVENT"
-                xO.Value("DndState") = IIf(IsTrue(CStr(xEvent.Value("info\active"))), "ON", "OFF")
+                xValues.Value("DndState") = IIf(IsTrue(CStr(xEvent.Value("info\active"))), "ON", "OFF")
                 ' Suppression holds only while both the setting, which defaults to 0, and DND are
                 ' on. Turning DND off always clears it.
                 m_SuppressDndRinging = IsTrue(CStr(m_Config.Value("SuppressDndRinging", 0))) And IsTrue(CStr(xEvent.Value("info\active")))
             Case "CALLFORWARDINGALWAYSEVENT"
-                xO.Value("ForwardState") = IIf(IsTrue(CStr(xEvent.Value("info\active"))), DigitsOnly(CStr(xEvent.Value("info\forwardToPhoneNumber")), False), "OFF")
+                xValues.Value("ForwardState") = IIf(IsTrue(CStr(xEvent.Value("info\active"))), DigitsOnly(CStr(xEvent.Value("info\forwardToPhoneNumber")), False), "OFF")
             Case "COMMPILOTEXPRESSEVENT"
-                xO.Value("Availability") = ""
+                xValues.Value("Availability") = ""
                 Select Case UCase(xEvent.Value("info\Profile"))
                     Case "AVAILABLE IN OFFICE"
-                        xO.Value("Availability") = "AVAILABLE"
+                        xValues.Value("Availability") = "AVAILABLE"
                     Case "AVAILABLE OUT OF OFFICE"
-                        xO.Value("Availability") = "AWAY"
+                        xValues.Value("Availability") = "AWAY"
                     Case "BUSY"
-                        xO.Value("Availability") = "BUSY"
+                        xValues.Value("Availability") = "BUSY"
                     Case "UNAVAILABLE"
-                        xO.Value("Availability") = "UNAVAILABLE"
+                        xValues.Value("Availability") = "UNAVAILABLE"
                     Case "NONE", ""
-                        xO.Value("Availability") = "NONE"
+                        xValues.Value("Availability") = "NONE"
                     ' Any unrecognised profile name is reported as AVAILABLE. An empty name is
                     ' reported as NONE.
                     Case Else
-                        xO.Value("Availability") = "AVAILABLE"
+                        xValues.Value("Availability") = "AVAILABLE"
                 End Select
             Case "VOICEMAILMESSAGESUMMARYEVENT"
                 ' A zero, missing or non-numeric count gives "OFF". Otherwise the count text is
                 ' passed on as received, so "3" stays "3".
-                xO.Value("MessageState") = IIf(Val(xEvent.Value("messageSummary\newMessages")) = 0, "OFF", xEvent.Value("messageSummary\newMessages"))
+                xValues.Value("MessageState") = IIf(Val(xEvent.Value("messageSummary\newMessages")) = 0, "OFF", xEvent.Value("messageSummary\newMessages"))
             Case "AGENTSTATEEVENT", "AGENTSUBSCRIPTIONEVENT"
                 ' Recieve Call Center Events
                 Select Case xEvent.Value("AgentStateInfo\State", xEvent.Value("StateInfo\State"))
@@ -49,21 +49,21 @@ Partial Public Class Equipment
                     ' Matching is case-sensitive, and an unmatched state still posts an empty
                     ' update.
                     Case "Sign-In"
-                        xO.Value("AgentState") = "AVAILABLE"
+                        xValues.Value("AgentState") = "AVAILABLE"
                     Case "Available"
-                        xO.Value("AgentState") = "AVAILABLE"
+                        xValues.Value("AgentState") = "AVAILABLE"
                     Case "Unavailable"
-                        xO.Value("AgentState") = "BREAK"
+                        xValues.Value("AgentState") = "BREAK"
                     Case "Wrap-Up"
-                        xO.Value("AgentState") = "WRAPUP"
+                        xValues.Value("AgentState") = "WRAPUP"
                     Case "Sign-Out"
-                        xO.Value("AgentState") = "LOGGEDOUT"
+                        xValues.Value("AgentState") = "LOGGEDOUT"
                 End Select
             Case Else
                 Exit Sub
         End Select
 
-        PostDeviceEvent("Update", sDevice, xO)
+        PostDeviceEvent("Update", sDevice, xValues)
         Exit Sub
 errorHandler:
         DealError(Err.Description & " @ ProcessFeatureEvent")

@@ -198,7 +198,7 @@ Err_Handler:
         Dim sreader As StreamReader
         Dim HttpWResp As HttpWebResponse
         Dim stream As Stream
-        Dim jstring As String
+        Dim responseText As String
 
         Dim exten, userId, domain, DisplayName As String
         Dim packet As UCClient.dbPacket
@@ -259,13 +259,13 @@ Err_Handler:
                     readEncoding = Encoding.GetEncoding(28591)
                 End If
                 sreader = New StreamReader(stream, readEncoding)
-                jstring = sreader.ReadToEnd
+                responseText = sreader.ReadToEnd
 
                 sreader.Close()
                 stream.Close()
                 HttpWResp.Close()
 
-                res = UCClient.UCDatabase.StringToPacket(jstring)
+                res = UCClient.UCDatabase.StringToPacket(responseText)
 
                 ' Check number of records
                 totalRecords = Val(res.Value("totalAvailableRecords"))
@@ -351,13 +351,13 @@ Err_Handler:
                     profileEncoding = Encoding.GetEncoding(28591)
                 End If
                 sreader = New StreamReader(stream, profileEncoding)
-                jstring = sreader.ReadToEnd
+                responseText = sreader.ReadToEnd
 
                 sreader.Close()
                 stream.Close()
                 HttpWResp.Close()
 
-                res = UCClient.UCDatabase.StringToPacket(jstring)
+                res = UCClient.UCDatabase.StringToPacket(responseText)
 
 
                 ' Get user profile

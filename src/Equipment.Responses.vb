@@ -57,22 +57,22 @@ Partial Public Class Equipment
                             ' distinct id.
                             m_NextId += 1
                             sNewId = "c" & m_NextId
-                            Dim xx As New dbPacket(sNewId)
-                            xx.Value("Id") = sNewId
-                            xx.Value("ShortName") = p.Value("number")
+                            Dim xEntry As New dbPacket(sNewId)
+                            xEntry.Value("Id") = sNewId
+                            xEntry.Value("ShortName") = p.Value("number")
                             Dim sName As String = p.Value("name")
-                            xx.Value("Name") = FixUniName(sName)
-                            xx.Value("Contact") = FixUniName(sName)
-                            xx.Value("Telephone\Phone") = xx.Value("ShortName")
+                            xEntry.Value("Name") = FixUniName(sName)
+                            xEntry.Value("Contact") = FixUniName(sName)
+                            xEntry.Value("Telephone\Phone") = xEntry.Value("ShortName")
                             ' The name "Ann Lee" with number "2001" gives ",Ann,Lee,2001" before
                             ' RemoveBrackets.
-                            xx.Value("Search") = RemoveBrackets("," & Replace(xx.Value("Name"), " ", ",") & "," & xx.Value("ShortName"))
+                            xEntry.Value("Search") = RemoveBrackets("," & Replace(xEntry.Value("Name"), " ", ",") & "," & xEntry.Value("ShortName"))
                             ' A number "2001" gives ",2001,", with commas on both sides.
-                            xx.Value("TelSearch") = "," & DigitsOnly(xx.Value("ShortName"), False) & ","
-                            xx.Value("Source") = "Common"
-                            xx.Value("Ignore") = "1"
+                            xEntry.Value("TelSearch") = "," & DigitsOnly(xEntry.Value("ShortName"), False) & ","
+                            xEntry.Value("Source") = "Common"
+                            xEntry.Value("Ignore") = "1"
 
-                            m_EntDevices.Add(xx)
+                            m_EntDevices.Add(xEntry)
                         End If
                     Next
                 End SyncLock
@@ -95,23 +95,23 @@ Partial Public Class Equipment
                         If Len(p.Value("number")) Then
                             m_NextId += 1
                             sNewId = "p" & m_NextId
-                            Dim xx As New dbPacket(sNewId)
-                            xx.Value("Id") = sNewId
-                            xx.Value("ShortName") = p.Value("number")
+                            Dim xEntry As New dbPacket(sNewId)
+                            xEntry.Value("Id") = sNewId
+                            xEntry.Value("ShortName") = p.Value("number")
                             Dim sName As String = p.Value("name")
                             sName = FixUniName(sName)
-                            xx.Value("Name") = FixUniName(sName)
+                            xEntry.Value("Name") = FixUniName(sName)
                             ' "Ann Lee; Acme" splits into Contact "Ann Lee" and Company "Acme".
                             ' Without "; " the whole name goes to Contact and Company is empty.
-                            xx.Value("Contact", True) = Left(sName, InStr(sName & "; ", "; ") - 1)
-                            xx.Value("Company", True) = Mid(sName, InStr(sName & "; ", "; ") + 2)
-                            xx.Value("Telephone\Phone1") = xx.Value("ShortName")
-                            xx.Value("Search") = RemoveBrackets("," & Replace(xx.Value("Name"), " ", ",") & "," & xx.Value("ShortName"))
-                            xx.Value("TelSearch") = "," & DigitsOnly(xx.Value("ShortName"), False) & ","
-                            xx.Value("Source") = "Personal"
-                            xx.Value("Ignore") = "1"
+                            xEntry.Value("Contact", True) = Left(sName, InStr(sName & "; ", "; ") - 1)
+                            xEntry.Value("Company", True) = Mid(sName, InStr(sName & "; ", "; ") + 2)
+                            xEntry.Value("Telephone\Phone1") = xEntry.Value("ShortName")
+                            xEntry.Value("Search") = RemoveBrackets("," & Replace(xEntry.Value("Name"), " ", ",") & "," & xEntry.Value("ShortName"))
+                            xEntry.Value("TelSearch") = "," & DigitsOnly(xEntry.Value("ShortName"), False) & ","
+                            xEntry.Value("Source") = "Personal"
+                            xEntry.Value("Ignore") = "1"
 
-                            m_EntDevices.Add(xx)
+                            m_EntDevices.Add(xEntry)
                         End If
                     Next
                 End SyncLock
@@ -130,24 +130,24 @@ Partial Public Class Equipment
                 SyncLock m_EntDevices
                     m_NextId += 1
                     sNewId = "d" & m_NextId
-                    Dim xx As New dbPacket(sNewId)
-                    xx.Value("Id") = sNewId
-                    xx.Value("ShortName") = xp.Value("details\extension")
+                    Dim xEntry As New dbPacket(sNewId)
+                    xEntry.Value("Id") = sNewId
+                    xEntry.Value("ShortName") = xp.Value("details\extension")
                     ' The number is used when the profile has no extension.
-                    If Len(xx.Value("ShortName")) = 0 Then xx.Value("ShortName") = xp.Value("details\number")
+                    If Len(xEntry.Value("ShortName")) = 0 Then xEntry.Value("ShortName") = xp.Value("details\number")
                     Dim sName As String = xp.Value("details\firstName")
                     ' The last name is appended only when it differs from the first name. Trim
                     ' removes the space when the first name is empty.
                     If sName <> xp.Value("details\lastName") Then sName = Trim(sName & " " & xp.Value("details\lastName"))
-                    xx.Value("Name") = FixUniName(sName)
-                    xx.Value("Contact") = FixUniName(sName)
-                    xx.Value("UserId") = xp.Value("details\UserId")
-                    xx.Value("Telephone\Phone") = xx.Value("ShortName")
-                    xx.Value("Search") = RemoveBrackets("," & Replace(xx.Value("Name"), " ", ",") & "," & xx.Value("ShortName"))
-                    xx.Value("TelSearch") = "," & DigitsOnly(xx.Value("ShortName"), False) & ","
-                    xx.Value("Source") = "Single"
-                    xx.Value("Ignore") = "1"
-                    m_EntDevices.Add(xx)
+                    xEntry.Value("Name") = FixUniName(sName)
+                    xEntry.Value("Contact") = FixUniName(sName)
+                    xEntry.Value("UserId") = xp.Value("details\UserId")
+                    xEntry.Value("Telephone\Phone") = xEntry.Value("ShortName")
+                    xEntry.Value("Search") = RemoveBrackets("," & Replace(xEntry.Value("Name"), " ", ",") & "," & xEntry.Value("ShortName"))
+                    xEntry.Value("TelSearch") = "," & DigitsOnly(xEntry.Value("ShortName"), False) & ","
+                    xEntry.Value("Source") = "Single"
+                    xEntry.Value("Ignore") = "1"
+                    m_EntDevices.Add(xEntry)
                 End SyncLock
 
                 Dim p As New dbPacket("Directory")

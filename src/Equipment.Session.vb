@@ -50,12 +50,12 @@ ErrorHandler:
 SkipError:
         ' iCount cycles 1..9 then 0, so the "iCount = 0" branches run on every tenth tick only.
         Static iCount As Integer = 0
-        Static iBusy As Boolean = False
+        Static bBusy As Boolean = False
 
         ' Static flag stops a tick from starting while an earlier tick is still running. Every
         ' path after this point must reach ClearBusy to clear it.
-        If iBusy Then Exit Sub
-        iBusy = True
+        If bBusy Then Exit Sub
+        bBusy = True
 
         oSession = GetActiveSession(1)
         iCount += 1
@@ -178,7 +178,7 @@ SkipError:
 
 ' The only place the busy flag is cleared.
 ClearBusy:
-        iBusy = False
+        bBusy = False
 
     End Sub
 
@@ -273,7 +273,7 @@ SkipError:
         Dim sName As String
         Dim sUserId As String
         Dim xDirectoryDetails As dbPacket
-        Dim sUser As String
+        Dim sDomain As String
         Dim sExt As String
         Dim sKey As String
 
@@ -294,7 +294,7 @@ SkipError:
 
         ' Domain part of m_SysUser: "user@host" gives "host". With no "@" the appended one makes
         ' the result "".
-        sUser = Mid$(m_SysUser, InStr(m_SysUser & "@", "@") + 1)
+        sDomain = Mid$(m_SysUser, InStr(m_SysUser & "@", "@") + 1)
 
         ' The enterprise directory is renamed so one loop handles both directory kinds.
         xPacket.SubPacket("enterpriseDirectory").Rename("groupDirectory")
@@ -334,7 +334,7 @@ SkipError:
 
             ' A userId without a domain gets this user's domain.
             If InStr(sUserId, "@") = 0 Then
-                sUserId = sUserId & "@" & sUser
+                sUserId = sUserId & "@" & sDomain
             End If
 
             xDevice.Value("UserId") = sUserId
