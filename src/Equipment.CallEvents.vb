@@ -162,7 +162,6 @@ ErrSkip:
                 Exit Sub
             ' Events not listed are ignored.
             Case Else
-                sEvent = sEvent
                 Exit Sub
         End Select
 

@@ -5,22 +5,17 @@ Imports System.Threading
 Partial Public Class Equipment
 	Implements UCClient.Interfaces.IEquipment
 
-
-#Region "Variables"
-
-#End Region
 #Region "Commands"
 
     Public Function ConnectionCommand(ByVal Packet As dbPacket) As dbResult Implements UCClient.Interfaces.IEquipment.ConnectionCommand
         On Error GoTo vbErrorHandler
-        Dim sDestination As String = DigitsOnly(CStr(Packet.Value("Destination")), False)
-        Dim xResult As dbPacket = New dbPacket
+        Dim sDestination As String = DigitsOnly(Packet.Value("Destination"), False)
         Dim sConnection As String
         Dim sConsultation As String
         Dim sDevice As String
-        sConnection = CStr(Packet.Value("Connection", ""))
-        sConsultation = CStr(Packet.Value("Consultation", ""))
-        sDevice = CStr(Packet.Value("Device"))
+        sConnection = Packet.Value("Connection", "")
+        sConsultation = Packet.Value("Consultation", "")
+        sDevice = Packet.Value("Device")
         ' Keeps the text after the first colon, so "101:call-7" becomes "call-7". A value with no
         ' colon becomes empty.
         sConnection = Mid(sConnection, InStr(sConnection & ":", ":") + 1)
@@ -40,7 +35,7 @@ Partial Public Class Equipment
         Select Case UCase(Packet.Value("Command"))
             Case "RESET"
                 ' Posts a CLEARED event locally for "*"; no request goes to the platform.
-                Call PostConnectionEvent(CStr(Packet.Value("Device")), "*", "CLEARED", Nothing)
+                Call PostConnectionEvent(Packet.Value("Device"), "*", "CLEARED", Nothing)
             Case "ANSWER"
                 Call SendCommand("Talk", "$ANSWER-" & sDevice & "-" & sConnection, sDevice, "PUT", "/" & m_XsiActions & "/v2.0/user/{USER}/calls/" & sConnection & "/Talk", "<params xsi:type=""xsd:string"" xmlns="""" /><payload xmlns=""""></payload>")
             Case "CONFERENCECOMPLETE"
@@ -97,7 +92,7 @@ Partial Public Class Equipment
             Case "SENDDTMF"
                 ' The tone string is percent-encoded for the query. A missing DTMF value sends an
                 ' empty one.
-                Call SendCommand("transmitDTMF", "$DTMF", sDevice, "PUT", "/" & m_XsiActions & "/v2.0/user/{USER}/calls/" & sConnection & "/TransmitDTMF?PlayDTMF=" & Uri.EscapeDataString(CStr(Packet.Value("DTMF", ""))), "<params xsi:type=""xsd:string"" xmlns="""" /><payload xmlns=""""></payload>")
+                Call SendCommand("transmitDTMF", "$DTMF", sDevice, "PUT", "/" & m_XsiActions & "/v2.0/user/{USER}/calls/" & sConnection & "/TransmitDTMF?PlayDTMF=" & Uri.EscapeDataString(Packet.Value("DTMF", "")), "<params xsi:type=""xsd:string"" xmlns="""" /><payload xmlns=""""></payload>")
             Case "TRANSFERBLIND"
                 Call SendCommand("BlindTransfer", "$BLIND", sDevice, "PUT", "/" & m_XsiActions & "/v2.0/user/{USER}/calls/" & sConnection & "/BlindTransfer?address=" & sDestination, "<params xsi:type=""xsd:string"" xmlns="""" /><payload xmlns=""""></payload>")
             Case "TRANSFERCOMPLETE"

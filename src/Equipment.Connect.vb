@@ -7,7 +7,6 @@ Imports System.Web.HttpUtility
 Imports System.Xml.XPath
 Imports UCClient
 Imports UCClient.Interfaces
-Imports UCClient.dbEntity
 Imports UCClient.TcpSession
 
 Partial Public Class Equipment : Implements IEquipment
@@ -23,7 +22,6 @@ ErrorHandler:
         Resume Next
 SkipError:
 
-        Dim cSchema As New UCClient.dbPacket
         If InStr(Command, "-xsilog", vbTextCompare) > 0 Then m_Debug = 2
 
         m_FirstParty = IsTrue(m_Config.Value("FirstParty"))

@@ -17,10 +17,6 @@ Partial Public Class Equipment
         ' Any runtime error is logged and the command fails with its description.
         On Error GoTo dbErr
 
-        Dim Destination As String
-
-        'Calls/Destinations
-        Destination = DigitsOnly(Packet.Value("Destination"), False)
         Dim Device As String = Packet.Value("Device")
         Dim State As String = Packet.Value("State")
 

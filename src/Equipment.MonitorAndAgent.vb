@@ -329,9 +329,9 @@ EH:
 
         On Error GoTo EH
 
-        Dim sDevice As String = CStr(Packet.Value("Device"))
-        Dim sAgent As String = CStr(Packet.Value("Agent"))
-        Dim sCallCenter As String = CStr(Packet.Value("AcdGroup"))
+        Dim sDevice As String = Packet.Value("Device")
+        Dim sAgent As String = Packet.Value("Agent")
+        Dim sCallCenter As String = Packet.Value("AcdGroup")
 
         If Len(sDevice) = 0 Then Return New UCClient.dbResult("FAILURE", "MISSINGPARAMETER")
 
@@ -345,7 +345,7 @@ EH:
             Case "AGENTSTATE"
 
                 Dim sState As String
-                Dim sReason As String = CStr(Packet.Value("Reason"))
+                Dim sReason As String = Packet.Value("Reason")
 
                 If Len(sReason) > 0 Then sReason = "<AgentUnavailableCode>" & sReason & "</AgentUnavailableCode>"
 

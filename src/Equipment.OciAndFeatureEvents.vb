@@ -14,12 +14,12 @@ Partial Public Class Equipment
         ' Event names match in any case. Unknown events return without posting an update.
         Select Case UCase(sEvent)
             Case "DONOTDISTURBEVENT"
-                xValues.Value("DndState") = IIf(IsTrue(CStr(xEvent.Value("info\active"))), "ON", "OFF")
+                xValues.Value("DndState") = IIf(IsTrue(xEvent.Value("info\active")), "ON", "OFF")
                 ' Suppression holds only while both the setting, which defaults to 0, and DND are
                 ' on. Turning DND off always clears it.
-                m_SuppressDndRinging = IsTrue(CStr(m_Config.Value("SuppressDndRinging", 0))) And IsTrue(CStr(xEvent.Value("info\active")))
+                m_SuppressDndRinging = IsTrue(m_Config.Value("SuppressDndRinging", 0)) And IsTrue(xEvent.Value("info\active"))
             Case "CALLFORWARDINGALWAYSEVENT"
-                xValues.Value("ForwardState") = IIf(IsTrue(CStr(xEvent.Value("info\active"))), DigitsOnly(CStr(xEvent.Value("info\forwardToPhoneNumber")), False), "OFF")
+                xValues.Value("ForwardState") = IIf(IsTrue(xEvent.Value("info\active")), DigitsOnly(xEvent.Value("info\forwardToPhoneNumber"), False), "OFF")
             Case "COMMPILOTEXPRESSEVENT"
                 xValues.Value("Availability") = ""
                 Select Case UCase(xEvent.Value("info\Profile"))

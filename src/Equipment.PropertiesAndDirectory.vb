@@ -309,7 +309,7 @@ Err_Handler:
                     line.Value("Telephone\Mobile") = line.Value("Mobile")
                     ' Each token starts after a comma. "Jane Smith" with extension 201 gives
                     ' ",Jane,Smith,201" before RemoveBrackets.
-                    line.Value("Search") = RemoveBrackets("," & Replace(CStr(line.Value("Name")), " ", ",") & "," & line.Value("ShortName"))
+                    line.Value("Search") = RemoveBrackets("," & Replace(line.Value("Name"), " ", ",") & "," & line.Value("ShortName"))
                     ' The numbers are wrapped in commas on both sides, so each one sits between
                     ' delimiters.
                     line.Value("TelSearch") = "," & DigitsOnly(line.Value("ShortName"), False) & "," & DigitsOnly(line.Value("DDI"), False) & "," & DigitsOnly(line.Value("Mobile"), False) & ","

@@ -37,7 +37,6 @@ SkipError:
         Dim iPtr As Integer
         Dim sSub As String
         Dim sSubscriptionId As String
-        Dim sOptions As String
         Dim sXml As String
 
         On Error GoTo ErrorHandler
@@ -99,7 +98,6 @@ SkipError:
                     ' Subscription ids are stored under "S" plus the entry with "+" turned into
                     ' "_", e.g. "+4412" is looked up as "S_4412".
                     sSubscriptionId = Replace(sSub, "+", "_")
-                    sOptions = ""
                     m_SubscriptionsTodo = Mid$(m_SubscriptionsTodo, InStr(m_SubscriptionsTodo & ",", ",") + 1)
                     ' An empty entry is skipped but still uses one of the 20 passes and its sleep.
                     If Len(sSub) = 0 Then Continue For
@@ -107,7 +105,7 @@ SkipError:
                     ' renewed.
                     If Len(m_xSubscriptions.Value("S" & sSubscriptionId)) = 0 Then Continue For
 
-                    sXml = sMessage & "<event>Advanced Call</event><expires>660</expires><channelSetId>" & m_ChannelSetId & "</channelSetId><applicationId>" & m_AppId & "</applicationId>" & sOptions & "</Subscription></payload>"
+                    sXml = sMessage & "<event>Advanced Call</event><expires>660</expires><channelSetId>" & m_ChannelSetId & "</channelSetId><applicationId>" & m_AppId & "</applicationId></Subscription></payload>"
                     SendCommand("UpdateSubscriptionRequest", "$RESUBSCRIPTION-" & sSub, sSub, "PUT", "/" & m_XsiEvents & "/v2.0/subscription/" & m_xSubscriptions.Value("S" & sSubscriptionId), sXml, 0)
 
                     ' Suffixes A_ to E_ hold separate subscription ids for the other event types
@@ -115,27 +113,27 @@ SkipError:
                     ' m_Agent.
                     If Len(m_xSubscriptions.Value("S" & sSubscriptionId & "A_")) > 0 Then
 
-                        sXml = sMessage & "<event>Do Not Disturb</event><expires>660</expires><channelSetId>" & m_ChannelSetId & "</channelSetId><applicationId>" & m_AppId & "</applicationId>" & sOptions & "</Subscription></payload>"
+                        sXml = sMessage & "<event>Do Not Disturb</event><expires>660</expires><channelSetId>" & m_ChannelSetId & "</channelSetId><applicationId>" & m_AppId & "</applicationId></Subscription></payload>"
                         SendCommand("UpdateSubscriptionRequest", "$RESUBSCRIPTION-" & sSub & "A_", sSub, "PUT", "/" & m_XsiEvents & "/v2.0/subscription/" & m_xSubscriptions.Value("S" & sSubscriptionId & "A_"), sXml, 0)
                     End If
 
                     If Len(m_xSubscriptions.Value("S" & sSubscriptionId & "B_")) > 0 Then
-                        sXml = sMessage & "<event>Call Forwarding Always</event><expires>660</expires><channelSetId>" & m_ChannelSetId & "</channelSetId><applicationId>" & m_AppId & "</applicationId>" & sOptions & "</Subscription></payload>"
+                        sXml = sMessage & "<event>Call Forwarding Always</event><expires>660</expires><channelSetId>" & m_ChannelSetId & "</channelSetId><applicationId>" & m_AppId & "</applicationId></Subscription></payload>"
                         SendCommand("UpdateSubscriptionRequest", "$RESUBSCRIPTION-" & sSub & "B_", sSub, "PUT", "/" & m_XsiEvents & "/v2.0/subscription/" & m_xSubscriptions.Value("S" & sSubscriptionId & "B_"), sXml, 0)
                     End If
 
                     If Len(m_xSubscriptions.Value("S" & sSubscriptionId & "C_")) > 0 Then
-                        sXml = sMessage & "<event>Voice Mail Message Summary</event><expires>660</expires><channelSetId>" & m_ChannelSetId & "</channelSetId><applicationId>" & m_AppId & "</applicationId>" & sOptions & "</Subscription></payload>"
+                        sXml = sMessage & "<event>Voice Mail Message Summary</event><expires>660</expires><channelSetId>" & m_ChannelSetId & "</channelSetId><applicationId>" & m_AppId & "</applicationId></Subscription></payload>"
                         SendCommand("UpdateSubscriptionRequest", "$RESUBSCRIPTION-" & sSub & "C_", sSub, "PUT", "/" & m_XsiEvents & "/v2.0/subscription/" & m_xSubscriptions.Value("S" & sSubscriptionId & "C_"), sXml, 0)
                     End If
 
                     If m_HasAvailability And Len(m_xSubscriptions.Value("S" & sSubscriptionId & "D_")) > 0 Then
-                        sXml = sMessage & "<event>CommPilot Express</event><expires>660</expires><channelSetId>" & m_ChannelSetId & "</channelSetId><applicationId>" & m_AppId & "</applicationId>" & sOptions & "</Subscription></payload>"
+                        sXml = sMessage & "<event>CommPilot Express</event><expires>660</expires><channelSetId>" & m_ChannelSetId & "</channelSetId><applicationId>" & m_AppId & "</applicationId></Subscription></payload>"
                         SendCommand("UpdateSubscriptionRequest", "$RESUBSCRIPTION-" & sSub & "D_", sSub, "PUT", "/" & m_XsiEvents & "/v2.0/subscription/" & m_xSubscriptions.Value("S" & sSubscriptionId & "D_"), sXml, 0)
                     End If
 
                     If m_Agent And Len(m_xSubscriptions.Value("S" & sSubscriptionId & "E_")) > 0 Then
-                        sXml = sMessage & "<event>Call Center Agent</event><expires>660</expires><channelSetId>" & m_ChannelSetId & "</channelSetId><applicationId>" & m_AppId & "</applicationId>" & sOptions & "</Subscription></payload>"
+                        sXml = sMessage & "<event>Call Center Agent</event><expires>660</expires><channelSetId>" & m_ChannelSetId & "</channelSetId><applicationId>" & m_AppId & "</applicationId></Subscription></payload>"
                         SendCommand("UpdateSubscriptionRequest", "$RESUBSCRIPTION-" & sSub & "E_", sSub, "PUT", "/" & m_XsiEvents & "/v2.0/subscription/" & m_xSubscriptions.Value("S" & sSubscriptionId & "E_"), sXml, 0)
                     End If
 
