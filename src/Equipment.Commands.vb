@@ -397,17 +397,17 @@ vbErrorHandler:
                 Call SendCommand("AddChannelRequest", "$CHANNEL-" & iSession, "", "POST", "/" & m_XsiEvents & "/v2.0/channel", "<params xsi:type=""xsd:string"" xmlns="""" /><payload xmlns=""""><Channel xmlns:xsi=""http://www.w3.org/2001/XMLSchema-instance"" xmlns:xsd=""http://www.w3.org/2001/XMLSchema"" xmlns=""http://schema.broadsoft.com/xsi""><channelSetId>" & m_ChannelSetId & "</channelSetId><priority>1</priority><weight>100</weight><expires>660</expires></Channel></payload>", iSession)
 
             Case "CONNECTIONFAILED"
-                Dim [iS] As Integer = 0
+                Dim iAnySession As Integer = 0
                 ' A lost or failed connection is only reported once no session remains active.
-                If GetActiveSession([iS]) IsNot Nothing Then Exit Sub
+                If GetActiveSession(iAnySession) IsNot Nothing Then Exit Sub
                 Call PostEquipmentError("Connection failed: " & xPacket.Value("Description"))
                 Call PostEquipmentInformation("Connection failed: " & xPacket.Value("Description"))
                 ' A failure shares the disconnect handling below.
                 GoTo ProcessDisconnected
 
             Case "DISCONNECTED"
-                Dim [iS] As Integer = 0
-                If GetActiveSession([iS]) IsNot Nothing Then Exit Sub
+                Dim iAnySession As Integer = 0
+                If GetActiveSession(iAnySession) IsNot Nothing Then Exit Sub
                 Call PostEquipmentError("Connection lost, reconnecting...")
                 Call PostEquipmentInformation("Connection lost")
 
